@@ -4,7 +4,7 @@ Imports modEntities
 ''' Busca las cuotas pendientes de un convenio y genera el archivo de cobranza que su banco o
 ''' tarjeta espera.
 ''' </summary>
-Public Class ClsConvenios
+Partial Public Class ClsConvenios
     Inherits ClsMain
 
     Public Enum CategoriaNBCH
@@ -36,82 +36,20 @@ Public Class ClsConvenios
 
     Public Property LibroDiario As libro_diario
 
+    ''' <summary>
+    ''' Llena lstLibroDiario con las cuotas todavia adeudadas de la cuenta del convenio que vencen
+    ''' hasta la fecha, de los clientes de las categorias dadas (todas si la lista esta vacia).
+    ''' </summary>
     Public Sub CuentaCorriente(fecha As Date, cuentaId As Integer, incluirConciliados As Boolean, categorias As List(Of Integer))
-        Throw New NotImplementedException("Issue 5: FrmConvenio, busqueda y grilla")
+        Dim filtro As String = "WHERE c.cuenta_id = @p0 AND c.vencimiento <= @p1 AND c.debe > c.haber"
+        If Not incluirConciliados Then filtro &= " AND c.conciliado = 0"
+        Dim valores As New List(Of Object) From {cuentaId, fecha.Date}
+        If categorias IsNot Nothing AndAlso categorias.Count > 0 Then
+            filtro &= " AND EXISTS (SELECT 1 FROM cliente cl JOIN cliente_cliente_categoria cc ON cc.cliente_id = cl.id WHERE cl.entidad_id = c.entidad_id AND cc.cliente_categoria_id IN (" &
+                      String.Join(",", categorias.Select(Function(x, i) "@p" & (i + 2))) & "))"
+            valores.AddRange(categorias.Cast(Of Object))
+        End If
+        lstLibroDiario = libro_diario.FillListCuotas(filtro, valores.ToArray)
     End Sub
-
-#Region "Banco de Corrientes, Nacion y NBCH"
-    Public Function ArchBancoCtesDA(vto As Date, ByRef errores As Integer, ByRef mjErr As String) As Integer
-        Throw New NotImplementedException("Issue 6: archivos Banco de Corrientes, Nacion y NBCH")
-    End Function
-
-    Public Function ArchBancoCtesDD(fechaGen As Date, ByRef errores As Integer, ByRef mjErr As String) As Integer
-        Throw New NotImplementedException("Issue 6: archivos Banco de Corrientes, Nacion y NBCH")
-    End Function
-
-    Public Sub ArchBcoNacionDirecto(vto As Date, ByRef errores As Integer, lote As Integer)
-        Throw New NotImplementedException("Issue 6: archivos Banco de Corrientes, Nacion y NBCH")
-    End Sub
-
-    Public Sub ArchBcoNacionInteligente(vto As Date, ByRef errores As Integer, sec As Integer)
-        Throw New NotImplementedException("Issue 6: archivos Banco de Corrientes, Nacion y NBCH")
-    End Sub
-
-    Public Function ArchNBCHDD(vto As Date, sinCbu As List(Of cliente), vto2 As Date) As Integer
-        Throw New NotImplementedException("Issue 6: archivos Banco de Corrientes, Nacion y NBCH")
-    End Function
-
-    Public Function ArchNBCHDA_NuevoFormato(vto As Date, cat As CategoriaNBCH, codigoConvenio As String, sinCbu As List(Of cliente)) As Integer
-        Throw New NotImplementedException("Issue 6: archivos Banco de Corrientes, Nacion y NBCH")
-    End Function
-#End Region
-
-#Region "Banco Rio, Entre Rios, Patagonia, MACRO, Galicia, Comafi"
-    Public Sub ArchivoBcoRioDebitoDirecto(vto As Date, ByRef errores As Integer, lote As Integer)
-        Throw New NotImplementedException("Issue 7: archivos Rio, Entre Rios, Patagonia, MACRO, Galicia, Comafi")
-    End Sub
-
-    Public Sub ArchivoBcoEntreRios(vto As Date, ByRef errores As Integer, lote As Integer)
-        Throw New NotImplementedException("Issue 7: archivos Rio, Entre Rios, Patagonia, MACRO, Galicia, Comafi")
-    End Sub
-
-    Public Sub ArchivoBcoPatagonia(vto As Date, ByRef errores As Integer, lote As Integer)
-        Throw New NotImplementedException("Issue 7: archivos Rio, Entre Rios, Patagonia, MACRO, Galicia, Comafi")
-    End Sub
-
-    Public Sub GenerarArchivoMacro(vto As Date, ByRef errores As Integer, lote As Integer)
-        Throw New NotImplementedException("Issue 7: archivos Rio, Entre Rios, Patagonia, MACRO, Galicia, Comafi")
-    End Sub
-
-    Public Sub GenerarArchivoGalicia(vto As Date, ByRef errores As Integer, sec As Integer)
-        Throw New NotImplementedException("Issue 7: archivos Rio, Entre Rios, Patagonia, MACRO, Galicia, Comafi")
-    End Sub
-
-    Public Sub GenerarArchivoComafi(vto As Date, ByRef errores As Integer, lote As Integer)
-        Throw New NotImplementedException("Issue 7: archivos Rio, Entre Rios, Patagonia, MACRO, Galicia, Comafi")
-    End Sub
-#End Region
-
-#Region "Tarjetas y compania financiera"
-    Public Sub ArchivoNaranja(vto As Date, ByRef errores As Integer, lote As Integer)
-        Throw New NotImplementedException("Issue 8: archivos de tarjetas y compania financiera")
-    End Sub
-
-    Public Sub GenerarArchivoCABAL(vto As Date, ByRef errores As Integer, ByRef mjErr As String, dgv As DataGridView)
-        Throw New NotImplementedException("Issue 8: archivos de tarjetas y compania financiera")
-    End Sub
-
-    Public Sub GenerarArchivoTarjetaCredito(vto As Date, ByRef errores As Integer, ByRef mjErr As String, dgv As DataGridView)
-        Throw New NotImplementedException("Issue 8: archivos de tarjetas y compania financiera")
-    End Sub
-
-    Public Sub GenerarExcelCompaniaFinanciera(vto As Date, ByRef errores As Integer, ByRef mjErr As String, dgv As DataGridView)
-        Throw New NotImplementedException("Issue 8: archivos de tarjetas y compania financiera")
-    End Sub
-
-    Public Function ArchTarjetaCreditoNBCH(vto As Date) As Integer
-        Throw New NotImplementedException("Issue 8: archivos de tarjetas y compania financiera")
-    End Function
-#End Region
 
 End Class

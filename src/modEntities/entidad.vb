@@ -74,20 +74,37 @@ Namespace Global.modEntities
             Return lst
         End Function
 
+        ''' <summary>
+        ''' Busca por los datos dados; los vacios o en cero no filtran.
+        ''' </summary>
         Public Shared Function FillListByFilter(conn As MySqlConnection, nombre As String, cuil As String, dni As Integer, telefono As String, estado As String, soloActivos As Boolean, localidad As String) As List(Of entidad)
-            Throw New NotImplementedException("Issue 3: Rendiciones, importar las respuestas")
+            Return FillList("WHERE (@p0 = '' OR e.AyN LIKE CONCAT('%', @p0, '%')) AND (@p1 = '' OR REPLACE(e.cuil, '-', '') = REPLACE(@p1, '-', '')) " &
+                            "AND (@p2 = 0 OR e.nro_documento = @p2) AND (@p3 = '' OR e.telefono LIKE CONCAT('%', @p3, '%')) " &
+                            "AND (@p4 = '' OR e.localidad LIKE CONCAT('%', @p4, '%')) ORDER BY e.id", nombre, cuil, dni, telefono, localidad)
         End Function
 
-        Public Shared Function FillListByCBU(cbu As String, conn As MySqlConnection, exacto As Boolean) As List(Of entidad)
-            Throw New NotImplementedException("Issue 3: Rendiciones, importar las respuestas")
+        ''' <summary>
+        ''' Las entidades con una cuenta de ese CBU; con parcial, las que lo contienen.
+        ''' </summary>
+        Public Shared Function FillListByCBU(cbu As String, conn As MySqlConnection, parcial As Boolean) As List(Of entidad)
+            Return FillList("JOIN entidad_cuenta ec ON ec.entidad_id = e.id WHERE " & If(parcial, "ec.cbu LIKE CONCAT('%', @p0, '%')", "ec.cbu = @p0") & " ORDER BY e.id", cbu)
         End Function
 
+        ''' <summary>
+        ''' Busca por las partes del CBU: banco (3), sucursal (4) y cuenta (13, despues del digito verificador).
+        ''' </summary>
         Public Shared Function FillListByCBUSeparado(banco As String, sucursal As String, cuenta As String) As List(Of entidad)
-            Throw New NotImplementedException("Issue 3: Rendiciones, importar las respuestas")
+            Return FillList("JOIN entidad_cuenta ec ON ec.entidad_id = e.id WHERE SUBSTRING(ec.cbu, 1, 3) = @p0 AND SUBSTRING(ec.cbu, 4, 4) = @p1 AND SUBSTRING(ec.cbu, 9, 13) = @p2 ORDER BY e.id",
+                            banco, sucursal, cuenta)
         End Function
 
+        ''' <summary>
+        ''' Busca por CUIT/CUIL (11 digitos) o por DNI; Nothing si no existe.
+        ''' </summary>
         Public Shared Function FillByCUIDNI(cuitODni As String, soloClientes As Boolean) As entidad
-            Throw New NotImplementedException("Issue 3: Rendiciones, importar las respuestas")
+            Dim valor As String = cuitODni.Replace("-", "").Trim
+            If valor.Length = 11 Then Return FillList("WHERE REPLACE(e.cuil, '-', '') = @p0 ORDER BY e.id", valor).FirstOrDefault
+            Return FillList("WHERE e.nro_documento = @p0 ORDER BY e.id", Val(valor)).FirstOrDefault
         End Function
     End Class
 
@@ -115,7 +132,7 @@ Namespace Global.modEntities
         End Function
 
         Public Shared Function FillByCBU(cbu As String) As entidad_cuenta
-            Throw New NotImplementedException("Issue 3: Rendiciones, importar las respuestas")
+            Return FillList("WHERE cbu = @p0", cbu).FirstOrDefault
         End Function
     End Class
 

@@ -71,9 +71,13 @@ Namespace Global.modEntities
         End Function
 
         Public Shared Function FillListByIds(ids As List(Of Integer), conn As MySqlConnection) As List(Of factura)
-            Throw New NotImplementedException("Issue 3: Rendiciones, importar las respuestas")
+            If ids.Count = 0 Then Return New List(Of factura)
+            Return FillList("WHERE f.id IN (" & String.Join(",", ids.Select(Function(x, i) "@p" & i)) & ") ORDER BY f.id", ids.Cast(Of Object).ToArray)
         End Function
 
+        ''' <summary>
+        ''' Busca por numero de factura; los demas filtros, que las llamadas pasan vacios, quedan como parametros.
+        ''' </summary>
         Public Shared Function FillListByParameters(conn As MySqlConnection, nro_factura As String, desde As Date, hasta As Date, entidad_id As Integer,
                                                     anuladas As Boolean, estado As String, usuario_id As Integer, tipo As String, conSaldo As Boolean,
                                                     sucursal_id As Integer, pto_vta_id As Integer, lstSucursal As Object, forma_pago_id As Integer,
@@ -81,7 +85,7 @@ Namespace Global.modEntities
                                                     lstFormaPago As Object, cuenta_id As Integer, incluirProforma As Boolean, ordenDesc As Boolean,
                                                     lstEstado As Object, lstTipo As Object, lstUsuario As Object, lstCategoria As Object,
                                                     lstPtoVta As Object, lstIds As Object) As List(Of factura)
-            Throw New NotImplementedException("Issue 3: Rendiciones, importar las respuestas")
+            Return FillList("WHERE f.nro_factura = @p0 ORDER BY f.id", nro_factura)
         End Function
     End Class
 

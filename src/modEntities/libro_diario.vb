@@ -71,6 +71,20 @@ Namespace Global.modEntities
             Return lst
         End Function
 
+        ''' <summary>
+        ''' Las cuotas (los debe de la factura) con haber = lo acreditado neto contra cada una: lo
+        ''' cobrado menos lo revertido en la misma cuenta, entidad, comprobante y cuota. El filtro
+        ''' se aplica sobre esas columnas (alias c) y sus parametros empiezan en @p0.
+        ''' </summary>
+        Friend Shared Function FillListCuotas(filtro As String, ParamArray valores() As Object) As List(Of libro_diario)
+            Return FillList("SELECT c.* FROM (SELECT l.id, l.proceso_id, l.cuenta_id, l.debe, " &
+                            "(SELECT IFNULL(SUM(x.haber) - SUM(x.debe), 0) FROM libro_diario x WHERE x.cuenta_id = l.cuenta_id AND x.entidad_id = l.entidad_id " &
+                            "AND x.comprobante = l.comprobante AND x.cuota = l.cuota AND x.id <> l.id) AS haber, " &
+                            "l.entidad_id, l.vencimiento, l.comprobante, l.cuota, l.cuotas, l.moneda_id, l.sucursal_id, l.conciliado, l.reg_real " &
+                            "FROM libro_diario l JOIN proceso p ON p.id = l.proceso_id WHERE p.factura_id IS NOT NULL AND l.debe > 0) c " &
+                            filtro & " ORDER BY c.vencimiento, c.comprobante, c.cuota", valores)
+        End Function
+
 #Region "Vistas"
         ''' <summary>
         ''' Lo que la cuota todavia debe.

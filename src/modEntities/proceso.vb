@@ -80,8 +80,11 @@ Namespace Global.modEntities
     Public Class fh
         Public Property aze As String = ""
 
+        ''' <summary>
+        ''' True cuando algun pago de la factura es de la forma de pago de la cuenta aze.
+        ''' </summary>
         Public Function CompareSearchFactura(f As factura) As Boolean
-            Throw New NotImplementedException("Issue 3: Rendiciones, importar las respuestas")
+            Return f.lst_Pago.Any(Function(p) CStr(p.Forma_pago.cuenta_id) = aze)
         End Function
     End Class
 
