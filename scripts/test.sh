@@ -10,4 +10,4 @@ export HOME="${HOME:-/root}" LANG=es_AR.UTF-8 MONO_IOMAP=all
 mkdir -p "$HOME/Desktop"
 runner=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472)
 cd tests/bin/Debug/net48
-xvfb-run -a mono "$runner/xunit.console.exe" tests.dll -noshadow
+xvfb-run -a mono "$runner/xunit.console.exe" tests.dll -noshadow "$@"

@@ -42,6 +42,25 @@ Friend Module Datos
     End Function
 
     ''' <summary>
+    ''' Ejecuta la accion cerrando los dialogos modales (MessageBox) que abra, para que la prueba no
+    ''' quede esperando una respuesta.
+    ''' </summary>
+    Sub SinDialogos(accion As Action)
+        Dim t As New Windows.Forms.Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal).ToList
+                                   f.Close()
+                               Next
+                           End Sub
+        t.Start()
+        Try
+            accion()
+        Finally
+            t.Stop()
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Llama a un miembro privado de la clase (los lectores de ClsRendiciones).
     ''' </summary>
     Function Invocar(obj As Object, metodo As String, ParamArray args() As Object) As Object

@@ -24,13 +24,42 @@ Namespace Global.modFunciones
             Next
         End Sub
 
-        Public Sub DataGridView2Excel(titulo As String, dgv As DataGridView, filtros As Object, subtitulo As String, pie As String)
-            Throw New NotImplementedException("Issue 5: FrmConvenio, busqueda y grilla")
-        End Sub
+        ''' <summary>
+        ''' Exporta las columnas y filas visibles de la grilla a un archivo .csv (separado por ";",
+        ''' como lo abre Excel en castellano) en el Escritorio, con el titulo en las primeras lineas, y
+        ''' avisa donde quedo. Devuelve la ruta.
+        ''' </summary>
+        Public Function DataGridView2Excel(titulo As String, dgv As DataGridView, filtros As Object, subtitulo As String, pie As String) As String
+            Dim texto As New System.Text.StringBuilder
+            For Each linea As String In {titulo, subtitulo}
+                If Not String.IsNullOrEmpty(linea) Then texto.AppendLine(CampoCsv(linea))
+            Next
+            Dim columnas = dgv.Columns.Cast(Of DataGridViewColumn).Where(Function(c) c.Visible).OrderBy(Function(c) c.DisplayIndex).ToList
+            texto.AppendLine(String.Join(";", columnas.Select(Function(c) CampoCsv(c.HeaderText))))
+            For Each fila As DataGridViewRow In dgv.Rows
+                If Not fila.IsNewRow AndAlso fila.Visible Then
+                    texto.AppendLine(String.Join(";", columnas.Select(Function(c) CampoCsv(CStr(If(fila.Cells(c.Index).FormattedValue, ""))))))
+                End If
+            Next
+            If Not String.IsNullOrEmpty(pie) Then texto.AppendLine(CampoCsv(pie))
+            Dim nombre As String = If(String.IsNullOrEmpty(titulo), dgv.Name, titulo.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)(0))
+            For Each c As Char In IO.Path.GetInvalidFileNameChars
+                nombre = nombre.Replace(c, "_"c)
+            Next
+            Dim ruta As String = IO.Path.Combine(FileIO.SpecialDirectories.Desktop, nombre.Trim(" "c, "."c) & "_" & Now.ToString("yyyyMMdd_HHmmss") & ".csv")
+            IO.File.WriteAllText(ruta, texto.ToString, New System.Text.UTF8Encoding(True))
+            MessageBox.Show("Se exporto el archivo " & ruta, "Exportar a Excel", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return ruta
+        End Function
 
-        Public Sub DataGridView2Excel(dgv As DataGridView)
-            Throw New NotImplementedException("Issue 5: FrmConvenio, busqueda y grilla")
-        End Sub
+        Public Function DataGridView2Excel(dgv As DataGridView) As String
+            Return DataGridView2Excel("", dgv, Nothing, "", "")
+        End Function
+
+        Private Function CampoCsv(valor As String) As String
+            If valor.IndexOfAny({";"c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return valor
+            Return """" & valor.Replace("""", """""") & """"
+        End Function
 
         Public Sub CrearArchivoTxt(preguntar As Boolean, titulo As String, directorio As String, contenido As String, nombre As String, extension As String,
                                    codificacion As Object, abrir As Boolean, agregar As Boolean, mensaje As String)
