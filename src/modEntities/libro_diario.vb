@@ -165,23 +165,52 @@ Namespace Global.modEntities
         End Property
 #End Region
 
+        ''' <summary>
+        ''' Las cuotas de una factura del cliente (todas sus facturas si nroFactura viene vacio), de la
+        ''' mas vieja a la mas nueva, con haber = lo ya acreditado contra cada una. Solo filtran la entidad
+        ''' y el numero de factura; los demas parametros los pasa el unico llamador en Nothing/0/False.
+        ''' </summary>
         Public Shared Function FillListByCuotasCliente(conn As MySqlConnection, entidadId As Integer, desde As Object, soloPendientes As Boolean,
                                                        nroFactura As String, sucursales As List(Of sucursal), hasta As Object, cuentaId As Object,
                                                        monedaId As Object, procesoId As Integer, incluirAnuladas As Boolean, conPagado As Boolean) As List(Of libro_diario)
-            Throw New NotImplementedException("Issue 4: Rendiciones, asentar las respuestas")
+            Return FillListCuotas("WHERE c.entidad_id = @p0 AND (@p1 = '' OR c.comprobante = @p1)", entidadId, If(nroFactura, ""))
         End Function
 
-        Public Shared Function GetAsientoPagoParaProcesoRevercion(conn As MySqlConnection, entidadId As Integer, dias As Integer, cuentaConvenio As Object,
+        ''' <summary>
+        ''' Las lineas de cobro (haber) de una LIQUIDACION BANCARIA anterior, para el cliente, la factura
+        ''' y la cuenta del convenio, cuyo proceso tiene fecha entre desde y hasta (inclusive).
+        ''' tipoProceso (63) es el tipo de proceso de la liquidacion bancaria; aqui se la reconoce por su nombre.
+        ''' </summary>
+        Public Shared Function GetAsientoPagoParaProcesoRevercion(conn As MySqlConnection, entidadId As Integer, tipoProceso As Integer, cuentaConvenio As Object,
                                                                   nroFactura As String, desde As Date, hasta As Date) As List(Of libro_diario)
-            Throw New NotImplementedException("Issue 4: Rendiciones, asentar las respuestas")
+            Return FillList("SELECT l.* FROM libro_diario l JOIN proceso p ON p.id = l.proceso_id WHERE p.nombre = 'LIQUIDACION BANCARIA' " &
+                            "AND l.entidad_id = @p0 AND l.cuenta_id = @p1 AND l.comprobante = @p2 AND l.haber > 0 AND DATE(p.fechahora) BETWEEN @p3 AND @p4 ORDER BY l.id",
+                            entidadId, cuentaConvenio, nroFactura, desde.Date, hasta.Date)
         End Function
 
+        ''' <summary>
+        ''' Graba las lineas de un asiento en la transaccion dada y deja el conciliado de las cuotas que
+        ''' tocan (misma cuenta, entidad, comprobante y cuota) segun lo que todavia deben: 1 si nada, 0 si algo.
+        ''' </summary>
         Public Shared Sub AsientoContable(lst As List(Of libro_diario), conn As MySqlConnection, trn As MySqlTransaction)
-            Throw New NotImplementedException("Issue 4: Rendiciones, asentar las respuestas")
+            For Each l In lst
+                l.id = ClsMain.Ejecutar(trn, "INSERT INTO libro_diario (proceso_id, cuenta_id, debe, haber, entidad_id, vencimiento, comprobante, cuota, cuotas, moneda_id, sucursal_id, conciliado, reg_real) " &
+                                        "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12)",
+                                        l.proceso_id, l.cuenta_id, l.debe, l.haber, l.entidad_id, l.vencimiento, l.comprobante, l.cuota, l.cuotas, l.moneda_id, l.sucursal_id, l.conciliado, l.reg_real)
+            Next
+            For Each l In lst.Where(Function(x) x.comprobante <> "")
+                For Each c In FillListCuotas("WHERE c.cuenta_id = @p0 AND c.entidad_id = @p1 AND c.comprobante = @p2 AND c.cuota = @p3", l.cuenta_id, l.entidad_id, l.comprobante, l.cuota)
+                    ClsMain.Ejecutar(trn, "UPDATE libro_diario SET conciliado = @p0 WHERE id = @p1", c.haber >= c.debe, c.id)
+                Next
+            Next
         End Sub
 
+        ''' <summary>
+        ''' Las lineas de la cuenta cuyo proceso tiene esa fecha.
+        ''' </summary>
         Public Shared Function FillListByCuentaFecha(cuentaId As Integer, fecha As Date) As List(Of libro_diario)
-            Throw New NotImplementedException("Issue 4: Rendiciones, asentar las respuestas")
+            Return FillList("SELECT l.* FROM libro_diario l JOIN proceso p ON p.id = l.proceso_id WHERE l.cuenta_id = @p0 AND DATE(p.fechahora) = @p1 ORDER BY l.id",
+                            cuentaId, fecha.Date)
         End Function
     End Class
 

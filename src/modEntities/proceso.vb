@@ -43,8 +43,13 @@ Namespace Global.modEntities
             Return p
         End Function
 
+        ''' <summary>
+        ''' Graba el proceso con su fechahora en la transaccion dada y toma el id nuevo. Sin factura,
+        ''' factura_id queda en NULL.
+        ''' </summary>
         Public Sub InsertConFecha(conn As MySqlConnection, trn As MySqlTransaction)
-            Throw New NotImplementedException("Issue 4: Rendiciones, asentar las respuestas")
+            id = ClsMain.Ejecutar(trn, "INSERT INTO proceso (nombre, tipo, fechahora, observacion, factura_id) VALUES (@p0, @p1, @p2, @p3, @p4)",
+                                  nombre, tipo, fechahora, observacion, If(factura_id = 0, Nothing, CObj(factura_id)))
         End Sub
     End Class
 
@@ -70,7 +75,9 @@ Namespace Global.modEntities
         End Sub
 
         Public Sub Insert(trn As MySqlTransaction)
-            Throw New NotImplementedException("Issue 4: Rendiciones, asentar las respuestas")
+            id = ClsMain.Ejecutar(trn, "INSERT INTO rendicion_proceso (factura_id, entidad_id, proceso_id, cuenta_id, fecha_hora, fecha_rendicion, respuesta, cbu, nro_tarjeta, importe, adicional) " &
+                                  "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10)",
+                                  factura_id, entidad_id, proceso_id, cuenta_id, fecha_hora, fecha_rendicion, respuesta, cbu, nro_tarjeta, importe, adicional)
         End Sub
     End Class
 

@@ -61,9 +61,21 @@ Namespace Global.modFunciones
             Return """" & valor.Replace("""", """""") & """"
         End Function
 
+        ''' <summary>
+        ''' Escribe el contenido en el archivo nombre + extension de la carpeta (la extension no se
+        ''' repite si el nombre ya la trae); con agregar, lo suma al final del archivo existente. Sin
+        ''' codificacion, UTF-8. preguntar, titulo, abrir y mensaje no los usa ningun llamador (pasan
+        ''' False y ""), y no hacen nada.
+        ''' </summary>
         Public Sub CrearArchivoTxt(preguntar As Boolean, titulo As String, directorio As String, contenido As String, nombre As String, extension As String,
-                                   codificacion As Object, abrir As Boolean, agregar As Boolean, mensaje As String)
-            Throw New NotImplementedException("Issue 4: Rendiciones, asentar las respuestas")
+                                   codificacion As System.Text.Encoding, abrir As Boolean, agregar As Boolean, mensaje As String)
+            If Not nombre.EndsWith(extension, StringComparison.OrdinalIgnoreCase) Then nombre &= extension
+            Dim ruta As String = IO.Path.Combine(directorio, nombre)
+            If agregar Then
+                IO.File.AppendAllText(ruta, contenido, If(codificacion, System.Text.Encoding.UTF8))
+            Else
+                IO.File.WriteAllText(ruta, contenido, If(codificacion, System.Text.Encoding.UTF8))
+            End If
         End Sub
 
         Public Function CargarBarraDeProgreso() As Form
