@@ -30,8 +30,13 @@ Public Class RendicionesProcesarTests
         Return Linea(119, 21, dni.ToString.PadLeft(11), 49, Centavos(importe, 11), 87, "P", 108, Centavos(importe, 11))
     End Function
 
-    Private Function LineaRev(dni As Long, facturaId As Integer, fecha As Date) As String
-        Return Linea(111, 44, dni.ToString.PadLeft(22), 66, facturaId.ToString.PadLeft(15), 87, fecha.ToString("yyyyMMdd"), 98, Centavos(0, 13))
+    ''' <summary>
+    ''' Un archivo rev de MACRO leido: la cabecera y la reversion de la factura del cliente, con fecha de hoy.
+    ''' </summary>
+    Private Function LeerReversion(dni As Long, fac As factura) As ClsRendiciones
+        Dim cls As New ClsRendiciones
+        Invocar(cls, "ImportarArchivoReversionMacro", "rev.lis", {"CABECERA", Linea(111, 44, dni.ToString.PadLeft(22), 66, fac.id.ToString.PadLeft(15), 87, Today.ToString("yyyyMMdd"), 98, Centavos(0, 13))})
+        Return cls
     End Function
 
     Private Function NuevoDni() As Long
@@ -57,16 +62,21 @@ Public Class RendicionesProcesarTests
         Return libro_diario.FillListCuotas("WHERE c.comprobante = @p0", fac.nro_factura)
     End Function
 
-    Private Function ClienteEntreRios() As Integer
-        Return NuevoCliente("RENDICION ENTRE RIOS", NuevoDni, "3860001211000012345678")
+    ''' <summary>
+    ''' Un cliente con una factura de cuotas de 1000 en Banco Entre Rios, y la linea de su cobro leida.
+    ''' </summary>
+    Private Function LeerCobroEntreRios(cuotas As Integer, importe As Decimal, fecha As Date, ByRef fac As factura) As ClsRendiciones
+        Dim ent = NuevoCliente("RENDICION ENTRE RIOS", NuevoDni, "3860001211000012345678")
+        fac = NuevaFactura(ent, 18, 1000D, cuotas, fecha)
+        Dim cls As New ClsRendiciones
+        Invocar(cls, "ImportarArchivoBancoEntreRios", LineaEntreRios(ent, fac.id, importe, fecha), "rendicion.txt")
+        Return cls
     End Function
 
     <Fact>
     Sub UnCobroSaldaLasCuotasDeLaMasViejaYDejaElRestoAdeudado()
-        Dim ent = ClienteEntreRios()
-        Dim fac = NuevaFactura(ent, 18, 1000D, 3, Today)
-        Dim cls As New ClsRendiciones
-        Invocar(cls, "ImportarArchivoBancoEntreRios", LineaEntreRios(ent, fac.id, 1500D, Today), "rendicion.txt")
+        Dim fac As factura = Nothing
+        Dim cls = LeerCobroEntreRios(3, 1500D, Today, fac)
 
         Assert.Equal(1500D, Procesar(cls))
 
@@ -81,10 +91,8 @@ Public Class RendicionesProcesarTests
 
     <Fact>
     Sub UnSobrepagoDejaSaldoAFavorYElAsientoBalancea()
-        Dim ent = ClienteEntreRios()
-        Dim fac = NuevaFactura(ent, 18, 1000D, 1, Today)
-        Dim cls As New ClsRendiciones
-        Invocar(cls, "ImportarArchivoBancoEntreRios", LineaEntreRios(ent, fac.id, 1250D, Today), "rendicion.txt")
+        Dim fac As factura = Nothing
+        Dim cls = LeerCobroEntreRios(1, 1250D, Today, fac)
 
         Procesar(cls)
 
@@ -92,7 +100,7 @@ Public Class RendicionesProcesarTests
         Assert.Equal(250D, cls.lstSaldoAFavor.Single.Importe)
         Dim procesoId = ClsMain.Consultar("SELECT proceso_id FROM rendicion_proceso WHERE factura_id = @p0", fac.id).Rows(0)(0)
         Dim asiento = libro_diario.FillList("SELECT * FROM libro_diario WHERE proceso_id = @p0", procesoId)
-        Assert.Single(asiento, Function(l) l.cuenta_id = CtaConvenioEntreRios AndAlso l.entidad_id = ent AndAlso l.comprobante = "" AndAlso l.haber = 250D)
+        Assert.Single(asiento, Function(l) l.cuenta_id = CtaConvenioEntreRios AndAlso l.entidad_id = fac.entidad_id AndAlso l.comprobante = "" AndAlso l.haber = 250D)
         Assert.Equal(1250D, asiento.Sum(Function(l) l.debe))
         Assert.Equal(asiento.Sum(Function(l) l.debe), asiento.Sum(Function(l) l.haber))
     End Sub
@@ -106,10 +114,7 @@ Public Class RendicionesProcesarTests
         Procesar(cobro)
         Assert.True(Cuotas(fac).Single.conciliado)
 
-        Dim reversion As New ClsRendiciones
-        Invocar(reversion, "ImportarArchivoReversionMacro", "rev.lis", {"CABECERA", LineaRev(dni, fac.id, Today)})
-
-        Assert.Equal(-1000D, Procesar(reversion))
+        Assert.Equal(-1000D, Procesar(LeerReversion(dni, fac)))
         Dim cuota = Cuotas(fac).Single
         Assert.False(cuota.conciliado)
         Assert.Equal(1000D, cuota.v_Importe)
@@ -119,8 +124,7 @@ Public Class RendicionesProcesarTests
     Sub UnaReversionSinCobroPrevioQuedaEnElArchivoDelDia()
         Dim dni = NuevoDni()
         Dim fac = NuevaFactura(NuevoCliente("RENDICION SIN COBRO", dni), 9, 1000D, 1, Today)
-        Dim cls As New ClsRendiciones
-        Invocar(cls, "ImportarArchivoReversionMacro", "rev.lis", {"CABECERA", LineaRev(dni, fac.id, Today)})
+        Dim cls = LeerReversion(dni, fac)
         Dim errores As String = ""
 
         Procesar(cls, errores)
@@ -135,10 +139,8 @@ Public Class RendicionesProcesarTests
     <Fact>
     Sub ArchProcesadoReconoceLaCuentaYFechaYaProcesadas()
         Dim fecha As New Date(2001, 2, 3)
-        Dim ent = ClienteEntreRios()
-        Dim fac = NuevaFactura(ent, 18, 1000D, 1, fecha)
-        Dim cls As New ClsRendiciones
-        Invocar(cls, "ImportarArchivoBancoEntreRios", LineaEntreRios(ent, fac.id, 1000D, fecha), "rendicion.txt")
+        Dim fac As factura = Nothing
+        Dim cls = LeerCobroEntreRios(1, 1000D, fecha, fac)
         Dim cuentaCredito As String = cls.lstArchivoRespBco.Single.CuentaCredito
         Assert.False(cls.Arch_procesado(fecha, cuentaCredito))
 
