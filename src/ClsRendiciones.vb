@@ -111,12 +111,13 @@ Partial Friend Class ClsRendiciones
                         Extencion = Path.GetExtension(Archivos)
                         NombreArchivo = Path.GetFileName(Archivos)
 
-                        ' VB gives And precedence over Or, so this reads as ".txt Or (.rendi And
-                        ' Not DCURU)", and any .txt file lands here even when its name starts with
-                        ' DCURU. Or and And do not short-circuit, so Substring(0, 5) runs for
-                        ' every file. A name under five characters throws here, and the outer
-                        ' Catch then ends the loop for all remaining files.
-                        If Extencion.ToLower.Contains(".txt") Or Extencion.ToLower.Contains(".rendi") And Not NombreArchivo.Substring(0, 5).ToUpper = "DCURU" Then
+                        ' VB gives And precedence over Or, so this reads as "(.txt And not a MACRO
+                        ' pagpa/rev name) Or (.rendi And Not DCURU)": MACRO's .txt files go on to
+                        ' their own branch below, and any other .txt file lands here even when its
+                        ' name starts with DCURU. Or and And do not short-circuit, so Substring(0, 5)
+                        ' runs for every file. A name under five characters throws here, and the
+                        ' outer Catch then ends the loop for all remaining files.
+                        If Extencion.ToLower.Contains(".txt") And Not (NombreArchivo.ToLower.StartsWith("pagpa") Or NombreArchivo.ToLower.StartsWith("rev")) Or Extencion.ToLower.Contains(".rendi") And Not NombreArchivo.Substring(0, 5).ToUpper = "DCURU" Then
                             Dim NumeroConvenioCuit As String = CerosAIzq(ClsVariablesSesion.Instancia.Empresa.cuit, 11, "0", True)
                             Dim BcoCtesConvenioID As String = parametro.GetValor("BcoCtes_ID_" & NumeroConvenioCuit, "D" & NumeroConvenioCuit, "PARA PODER IDENTIFICAR SI ES UN ARCHIVO BANCO DE CORRIENTES")
                             Dim BcoCtesConvenioIDRechazo As String = parametro.GetValor("BcoCtes_Rechazo_ID_" & NumeroConvenioCuit, "R" & NumeroConvenioCuit, "PARA PODER IDENTIFICAR SI ES UN ARCHIVO CON UN RECHAZO BANCO DE CORRIENTES")

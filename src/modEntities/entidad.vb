@@ -99,10 +99,11 @@ Namespace Global.modEntities
         End Function
 
         ''' <summary>
-        ''' Busca por CUIT/CUIL (11 digitos) o por DNI; Nothing si no existe.
+        ''' Busca por CUIT/CUIL (11 digitos) o por DNI; Nothing si no existe. Los ceros a la izquierda
+        ''' de un campo de ancho fijo no cuentan: "00012345678" es el DNI 12345678.
         ''' </summary>
         Public Shared Function FillByCUIDNI(cuitODni As String, soloClientes As Boolean) As entidad
-            Dim valor As String = cuitODni.Replace("-", "").Trim
+            Dim valor As String = cuitODni.Replace("-", "").Trim.TrimStart("0"c)
             If valor.Length = 11 Then Return FillList("WHERE REPLACE(e.cuil, '-', '') = @p0 ORDER BY e.id", valor).FirstOrDefault
             Return FillList("WHERE e.nro_documento = @p0 ORDER BY e.id", Val(valor)).FirstOrDefault
         End Function

@@ -78,20 +78,44 @@ Namespace Global.modFunciones
             End If
         End Sub
 
+        ''' <summary>
+        ''' Muestra una ventana de espera con una barra continua, para los procesos que no informan
+        ''' avance; se cierra con CerrarBarraDeProgreso.
+        ''' </summary>
         Public Function CargarBarraDeProgreso() As Form
-            Throw New NotImplementedException("Issue 3: Rendiciones, importar las respuestas")
+            Dim frm As Form = FormularioProgreso(New ProgressBar With {.Style = ProgressBarStyle.Marquee}, New Label With {.Text = "Procesando, espere por favor..."})
+            frm.Show()
+            Return frm
         End Function
 
         Public Sub CerrarBarraDeProgreso(frm As Form)
-            Throw New NotImplementedException("Issue 3: Rendiciones, importar las respuestas")
+            frm.Close()
         End Sub
 
+        ''' <summary>
+        ''' Completa el valor a la izquierda con el relleno hasta el largo dado; con quitarGuiones saca
+        ''' antes los guiones, asi el CUIT "30-71234567-9" da "30712345679".
+        ''' </summary>
         Public Function CerosAIzq(valor As String, largo As Integer, relleno As String, quitarGuiones As Boolean) As String
-            Throw New NotImplementedException("Issue 3: Rendiciones, importar las respuestas")
+            If quitarGuiones Then valor = valor.Replace("-", "")
+            Return valor.Trim.PadLeft(largo, relleno(0))
         End Function
 
+        ''' <summary>
+        ''' Una ventana chica de avance con la barra y la etiqueta dadas, que el que llama muestra y
+        ''' actualiza. La barra vuelve a cero. Al cerrarse, la ventana suelta la barra y la etiqueta antes
+        ''' de descartarse, para que sirvan para la ventana del archivo siguiente.
+        ''' </summary>
         Public Function FormularioProgreso(pgb As ProgressBar, lbl As Label) As Form
-            Throw New NotImplementedException("Issue 3: Rendiciones, importar las respuestas")
+            Dim frm As New Form With {.Text = "Procesando", .FormBorderStyle = FormBorderStyle.FixedDialog, .ControlBox = False,
+                                      .ShowInTaskbar = False, .StartPosition = FormStartPosition.CenterScreen, .ClientSize = New Size(400, 70)}
+            pgb.Minimum = 0
+            pgb.Value = 0
+            pgb.SetBounds(12, 12, 376, 23)
+            lbl.SetBounds(12, 42, 376, 20)
+            frm.Controls.AddRange({pgb, lbl})
+            AddHandler frm.FormClosed, Sub() frm.Controls.Clear()
+            Return frm
         End Function
 
     End Module
