@@ -48,14 +48,17 @@ Public Class RendicionesImportarTests
     End Function
 
     ''' <summary>
-    ''' Cliente, factura (si el lector la guarda), importe, fecha y confirmacion de una linea importada.
+    ''' La linea aceptada (0) y la rechazada (1): cliente, factura (si el lector la guarda), importe,
+    ''' fecha y confirmacion.
     ''' </summary>
-    Private Sub Esperar(r As ArchivoRespBco, fac As factura, importe As Decimal, fecha As Date, confirmado As String)
-        Assert.Equal(entidadId, r.Entidad.id)
-        If fac IsNot Nothing Then Assert.Equal(CStr(fac.id), r.FacturaId)
-        Assert.Equal(importe, r.Importe)
-        Assert.Equal(fecha, r.FechaRendicion)
-        Assert.Equal(confirmado, r.Confirmado)
+    Private Sub Esperar(lst As List(Of ArchivoRespBco), fac As factura, fecha As Date, Optional fechaRechazo As Date? = Nothing, Optional importeRechazo As Decimal = 1234.56D)
+        For Each r As ArchivoRespBco In lst
+            Assert.Equal(entidadId, r.Entidad.id)
+            If fac IsNot Nothing Then Assert.Equal(CStr(fac.id), r.FacturaId)
+        Next
+        Assert.Equal({1234.56D, importeRechazo}, {lst(0).Importe, lst(1).Importe})
+        Assert.Equal({fecha, If(fechaRechazo, fecha)}, {lst(0).FechaRendicion, lst(1).FechaRendicion})
+        Assert.Equal({"SI", "NO"}, {lst(0).Confirmado, lst(1).Confirmado})
     End Sub
 
     <Fact>
@@ -63,10 +66,8 @@ Public Class RendicionesImportarTests
         Dim linea = Function(conv As String, doc As String, cod As String) Fijo(152, 0, conv, 80, N(doc, 15), 95, "001", 98, N(123456, 15), 113, "20250314", 121, cod, 122, "SIN FONDOS")
         Invocar(Cls, "ImportarArchivoNbch", linea("000081", "20" & dni & "1", "P"), True, "nbch.txt")
         Invocar(Cls, "ImportarArchivoNbch", linea("001125", dni, "R"), False, "srl.txt")
-        Esperar(Cls.lstArchivoRespBco(0), Nothing, 1234.56D, Fecha, "SI")
-        Assert.Equal("11410003", Cls.lstArchivoRespBco(0).CuentaConvenio)
-        Esperar(Cls.lstArchivoRespBco(1), Nothing, 1234.56D, Fecha, "NO")
-        Assert.Equal(New String() {"11410014", "SIN FONDOS"}, {Cls.lstArchivoRespBco(1).CuentaConvenio, Cls.lstArchivoRespBco(1).DescripcionConfirmacion.Trim})
+        Esperar(Cls.lstArchivoRespBco, Nothing, Fecha)
+        Assert.Equal(New String() {"11410003", "11410014", "SIN FONDOS"}, {Cls.lstArchivoRespBco(0).CuentaConvenio, Cls.lstArchivoRespBco(1).CuentaConvenio, Cls.lstArchivoRespBco(1).DescripcionConfirmacion.Trim})
     End Sub
 
     <Fact>
@@ -74,9 +75,8 @@ Public Class RendicionesImportarTests
         Dim fac = Factura(1)
         Dim linea = Function(tipo As String, pres As String, cod As String) Fijo(176, 0, tipo & "30712345679", 15, pres, 25, "14032025", 33, cbu.Substring(0, 8), 44, cbu.Substring(8), 58, N(fac.id, 22), 103, N(123456, 10), 173, cod)
         Dim lst = Importar("bcoctes.txt", "ImportarArchivoBcoCtes", {linea("D", "VELNEVIK", "ACE"), linea("R", "VENTALIBRO", "R10")})
-        Esperar(lst(0), fac, 1234.56D, Fecha, "SI")
+        Esperar(lst, fac, Fecha, Nothing, -1234.56D)
         Assert.Equal("11410001", lst(0).CuentaConvenio)
-        Esperar(lst(1), fac, -1234.56D, Fecha, "NO")
         Assert.Equal(New String() {"11410002", "Falta de Fondos"}, {lst(1).CuentaConvenio, lst(1).DescripcionConfirmacion})
     End Sub
 
@@ -93,8 +93,7 @@ Public Class RendicionesImportarTests
         Dim fac = Factura(5)
         Dim linea = Function(cod As String) Fijo(91, 0, "6", 4, cbu.Substring(0, 3), 7, cbu.Substring(3, 4), 16, cbu.Substring(8, 13), 29, N(123456, 10), 42, fac.nro_factura.Replace("-", ""), 76, cod, 85, "250314")
         Dim lst = Importar("nacion.txt", "ImportarArchivoBcoNacionDirecto", {linea("000"), linea("R10")})
-        Esperar(lst(0), fac, 1234.56D, Fecha, "SI")
-        Esperar(lst(1), fac, 1234.56D, Fecha, "NO")
+        Esperar(lst, fac, Fecha)
         Assert.Equal("Falta de Fondos", lst(1).DescripcionConfirmacion)
     End Sub
 
@@ -103,8 +102,7 @@ Public Class RendicionesImportarTests
         Dim fac = Factura(6)
         Dim linea = Function(cod As String) Fijo(82, 0, "2", 18, N(123456, 15), 33, "20250314", 41, cod, 42, "SALDO INSUFICIENTE", 72, N(fac.id, 10))
         Dim lst = Importar("inteligente.txt", "ImportarArchivoBcoNacionInteligente", {linea("0"), linea("9")})
-        Esperar(lst(0), fac, 1234.56D, Fecha, "SI")
-        Esperar(lst(1), fac, 1234.56D, Fecha, "NO")
+        Esperar(lst, fac, Fecha)
         Assert.Equal("SALDO INSUFICIENTE", lst(1).DescripcionConfirmacion.Trim)
     End Sub
 
@@ -113,8 +111,7 @@ Public Class RendicionesImportarTests
         Dim fac = Factura(12)
         Dim linea = Function(cod As String) Fijo(115, 0, "D", 1, "5895620000000001", 17, N(123456, 12), 37, N(fac.id, 30), 112, cod)
         Dim lst = Importar("naranja.txt", "ImportarArchivoNaranja", {linea("000"), linea("008")})
-        Esperar(lst(0), fac, 1234.56D, ClsMain.FechaHoy, "SI")
-        Esperar(lst(1), fac, 1234.56D, ClsMain.FechaHoy, "NO")
+        Esperar(lst, fac, ClsMain.FechaHoy)
         Assert.StartsWith("Rechazada - Tarjeta Inexistente", lst(1).DescripcionConfirmacion)
     End Sub
 
@@ -123,8 +120,7 @@ Public Class RendicionesImportarTests
         Dim fac = Factura(18)
         Dim linea = Function(cod As String) Fijo(94, 0, "6", 25, N(123456, 14), 39, N(fac.id, 14), 54, N(entidadId, 22), 76, cod, 86, "20250314")
         Dim lst = Importar("entrerios.txt", "ImportarArchivoBancoEntreRios", {linea("000"), linea("R10")})
-        Esperar(lst(0), fac, 1234.56D, Fecha, "SI")
-        Esperar(lst(1), fac, 1234.56D, ClsMain.FechaHoy, "NO")
+        Esperar(lst, fac, Fecha, ClsMain.FechaHoy)
         Assert.Equal(cbu, lst(1).Cbu)
     End Sub
 
@@ -133,8 +129,7 @@ Public Class RendicionesImportarTests
         Dim fac = Factura(25)
         Dim linea = Function(cod As String) Fijo(262, 0, N(fac.id, 9), 9, "6042010000000001", 25, N(123456, 11), 115, cod, 143, "140325", 149, "PRUEBA RENDICION", 245, N(0, 17))
         Dim lst = Importar("COM_002_12345678.txt", "ImportarArchivoResTarjetaCabal", {linea(" "), linea("L")}, 11210030)
-        Esperar(lst(0), Nothing, 1234.56D, Fecha, "SI")
-        Esperar(lst(1), Nothing, 1234.56D, Fecha, "NO")
+        Esperar(lst, Nothing, Fecha)
         Assert.Equal(New String() {"11410027", "11210030", "Cuenta Sin Disponible"}, {lst(1).CuentaConvenio, lst(1).CuentaCredito, lst(1).DescripcionConfirmacion})
         Assert.Equal(CStr(fac.id), Cls.lstArchivoRespTarjetaCabal(1).IdentificacionSocio)
     End Sub
@@ -144,8 +139,7 @@ Public Class RendicionesImportarTests
         Dim fac = Factura(26)
         Dim linea = Function(cod As String) Fijo(85, 0, "0000012345678", 13, "2", 14, "6034880000000001", 30, N(fac.id, 12), 42, "001001", 50, N(1234, 9), 59, "56", 67, cod)
         Dim lst = Importar("D2345678.20250314", "ImportarArchivoResTarjetaTuyaNBCH", {linea("00"), linea("51")}, 11210031, False)
-        Esperar(lst(0), fac, 1234.56D, Fecha, "SI")
-        Esperar(lst(1), fac, 1234.56D, Fecha, "NO")
+        Esperar(lst, fac, Fecha)
         Assert.Equal(New String() {"11410030", "ENTIDAD NO HABILITADA"}, {lst(1).CuentaConvenio, lst(1).DescripcionConfirmacion})
         Assert.Equal(2, Cls.lstArchivoRespTarjetaTuyaNBCH.Count)
     End Sub
@@ -155,8 +149,7 @@ Public Class RendicionesImportarTests
         Dim linea = Function(estado As String) Fijo(119, 21, N(dni, 11), 49, N(123456, 11), 67, cbu.Substring(7, 15), 87, estado, 108, N(123456, 11))
         Dim ruta = Escribir("pagpa0314.lis", {linea("P"), linea("R")})
         Invocar(Cls, "ImportarArchivoExcelMACRO", Nothing, ruta, File.ReadAllLines(ruta))
-        Esperar(Cls.lstArchivoRespBco(0), Nothing, 1234.56D, ClsMain.FechaHoy, "SI")
-        Esperar(Cls.lstArchivoRespBco(1), Nothing, 1234.56D, ClsMain.FechaHoy, "NO")
+        Esperar(Cls.lstArchivoRespBco, Nothing, ClsMain.FechaHoy)
         Assert.Equal("Rechazado: devolvio un codigo de estado R", Cls.lstArchivoRespBco(1).DescripcionConfirmacion)
     End Sub
 
@@ -167,10 +160,9 @@ Public Class RendicionesImportarTests
         Dim ruta = Escribir("rev0314.txt", {"CABECERA", linea(fac.id), linea("999999999")})
         Invocar(Cls, "ImportarArchivoReversionMacro", ruta, File.ReadAllLines(ruta))
         Dim lst = Cls.lstArchivoRespBco
-        Esperar(lst(0), fac, 1234.56D, Fecha, "SI")
+        Esperar(lst, Nothing, Fecha)
         Assert.True(lst(0).EsUnaReversion)
-        Esperar(lst(1), Nothing, 1234.56D, Fecha, "NO")
-        Assert.Equal("No se encontro la factura con Id: 999999999", lst(1).DescripcionConfirmacion)
+        Assert.Equal(New String() {fac.id, "No se encontro la factura con Id: 999999999"}, {CStr(lst(0).Factura.id), lst(1).DescripcionConfirmacion})
     End Sub
 
     <Fact>
@@ -178,8 +170,7 @@ Public Class RendicionesImportarTests
         Dim fac = Factura(7)
         Dim linea = Function(cod As String) Fijo(180, 0, "D", 34, N(entidadId, 22), 89, N(fac.id, 15), 104, N(123456, 10), 151, cod, 172, "14032025")
         Dim lst = Importar("ORI0314.246", "ImportarArchivoPatagonia", {linea("R00"), linea("R10")})
-        Esperar(lst(0), fac, 1234.56D, Fecha, "SI")
-        Esperar(lst(1), fac, 1234.56D, Fecha, "NO")
+        Esperar(lst, fac, Fecha)
         Assert.Equal("Falta de Fondos", lst(1).DescripcionConfirmacion)
     End Sub
 
@@ -188,8 +179,7 @@ Public Class RendicionesImportarTests
         Dim fac = Factura(8)
         Dim linea = Function(cod As String) Fijo(98, 0, "21", 34, cbu, 56, "20250314", 64, N(123456, 16), 80, N(fac.id, 15), 95, cod)
         Dim lst = Importar("rio.deb", "ImportarArchivoBcoRioDebitoDirecto", {linea("000"), linea("R10")})
-        Esperar(lst(0), fac, 1234.56D, Fecha, "SI")
-        Esperar(lst(1), fac, 1234.56D, Fecha, "NO")
+        Esperar(lst, fac, Fecha)
         Assert.Equal("Falta de Fondos", lst(1).DescripcionConfirmacion)
     End Sub
 
@@ -198,8 +188,7 @@ Public Class RendicionesImportarTests
         Dim fac = Factura(17)
         Dim linea = Function(cod As String) Fijo(176, 0, "D", 58, N(entidadId, 22), 88, "0001-" & N(fac.id, 10), 103, N(123456, 10), 173, cod)
         Dim lst = Importar("DCURU0314.rendi", "ImportarArchivoSuperville", {linea("ACE"), linea("R10")})
-        Esperar(lst(0), fac, 1234.56D, ClsMain.FechaHoy, "SI")
-        Esperar(lst(1), fac, 1234.56D, ClsMain.FechaHoy, "NO")
+        Esperar(lst, fac, ClsMain.FechaHoy)
         Assert.Equal("Falta de Fondos", lst(1).DescripcionConfirmacion)
     End Sub
 
@@ -222,8 +211,7 @@ Public Class RendicionesImportarTests
         Dim fac = Factura(10)
         Invocar(Cls, "ImportarArchivoTarjeta", Tabla("Numero Fila|ID User|Nro Tarjeta|Importe|Dato Opcional|Dato Opcional 2|Observaciones|Aplicado",
                                                     {1, fac.id, "4509", 1234.56D, "A", "1", DBNull.Value, "Yes"}, {2, fac.id, "4509", 1234.56D, "A", "1", "SIN SALDO", "No"}), "visa.xls")
-        Esperar(Cls.lstArchivoRespBco(0), fac, 1234.56D, ClsMain.FechaHoy, "SI")
-        Esperar(Cls.lstArchivoRespBco(1), fac, 1234.56D, ClsMain.FechaHoy, "NO")
+        Esperar(Cls.lstArchivoRespBco, fac, ClsMain.FechaHoy)
         Assert.Equal(New String() {"11410010", "SIN SALDO"}, {Cls.lstArchivoRespBco(1).CuentaConvenio, Cls.lstArchivoRespBco(1).DescripcionConfirmacion})
     End Sub
 
@@ -232,8 +220,7 @@ Public Class RendicionesImportarTests
         Dim fac = Factura(13)
         Invocar(Cls, "ImportarArchivoCompaniaFinanciera", Tabla("IDENTIFICADOR DEBITO|MONTO|DEBITADO|COMENTARIO",
                                                                {fac.id, 1234.56D, "SI", DBNull.Value}, {fac.id, 1234.56D, "NO", "RECHAZADO"}), "compania.xls")
-        Esperar(Cls.lstArchivoRespBco(0), fac, 1234.56D, ClsMain.FechaHoy, "SI")
-        Esperar(Cls.lstArchivoRespBco(1), fac, 1234.56D, ClsMain.FechaHoy, "NO")
+        Esperar(Cls.lstArchivoRespBco, fac, ClsMain.FechaHoy)
         Assert.Equal(New String() {"11410031", "11210032"}, {Cls.lstArchivoRespBco(1).CuentaConvenio, Cls.lstArchivoRespBco(1).CuentaCredito})
     End Sub
 
@@ -242,8 +229,7 @@ Public Class RendicionesImportarTests
         Dim fac = Factura(3)
         Invocar(Cls, "ImportarArchivoNBCH_DD", Tabla("RF_DEBIT|CBU|IMP_COMP|IMP_RECH|MOTIVO_RE",
                                                     {N(fac.id, 10), cbu, 1234.56D, 0, ""}, {N(fac.id, 10), cbu, 0, 1234.56D, "R10"}), "0000000000810081.xls", False)
-        Esperar(Cls.lstArchivoRespBco(0), fac, 1234.56D, ClsMain.FechaHoy, "SI")
-        Esperar(Cls.lstArchivoRespBco(1), fac, 1234.56D, ClsMain.FechaHoy, "NO")
+        Esperar(Cls.lstArchivoRespBco, fac, ClsMain.FechaHoy)
         Assert.Equal(New String() {"11410003", "Falta de Fondos"}, {Cls.lstArchivoRespBco(1).CuentaConvenio, Cls.lstArchivoRespBco(1).DescripcionConfirmacion})
     End Sub
 
@@ -251,8 +237,7 @@ Public Class RendicionesImportarTests
     Sub PlanillaMacroPorAbonado()
         Invocar(Cls, "ImportarArchivoExcelMACRO", Tabla("abonado|cuenta|imp_aplic|titular|imp_mov|imp_recha",
                                                        {dni, cbu, 1234.56D, "PRUEBA", 1234.56D, 0}, {dni, cbu, 0D, "PRUEBA", 0, 1234.56D}), "02833.xls", Nothing)
-        Esperar(Cls.lstArchivoRespBco(0), Nothing, 1234.56D, ClsMain.FechaHoy, "SI")
-        Esperar(Cls.lstArchivoRespBco(1), Nothing, 0D, ClsMain.FechaHoy, "NO")
+        Esperar(Cls.lstArchivoRespBco, Nothing, ClsMain.FechaHoy, Nothing, 0D)
         Assert.StartsWith("Rechazado:", Cls.lstArchivoRespBco(1).DescripcionConfirmacion)
     End Sub
 
