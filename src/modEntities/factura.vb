@@ -116,7 +116,8 @@ Namespace Global.modEntities
     End Class
 
     ''' <summary>
-    ''' Datos de cuenta corriente de un pago; comprobante guarda el numero de tarjeta.
+    ''' Datos de cuenta corriente de un pago; comprobante guarda el numero de tarjeta ("" si la fila
+    ''' no lo tiene, Nothing si el pago no tiene fila).
     ''' </summary>
     Public Class pago_ctacte
         Public Property id As Integer
@@ -126,13 +127,16 @@ Namespace Global.modEntities
         Friend Shared Function FillByPago(pagoId As Integer) As pago_ctacte
             Dim p As New pago_ctacte With {.pago_id = pagoId}
             For Each r As DataRow In ClsMain.Consultar("SELECT * FROM pago_ctacte WHERE pago_id = @p0", pagoId).Rows
-                p.id = r("id") : p.comprobante = ClsMain.Nz(r("comprobante"), Nothing)
+                p.id = r("id") : p.comprobante = ClsMain.Nz(r("comprobante"))
             Next
             Return p
         End Function
 
+        ''' <summary>
+        ''' Guarda el comprobante (el numero de tarjeta).
+        ''' </summary>
         Public Sub Update(conn As MySqlConnection, trn As MySqlTransaction)
-            Throw New NotImplementedException("Issue 5: FrmConvenio, busqueda y grilla")
+            ClsMain.Ejecutar(trn, "UPDATE pago_ctacte SET comprobante = @p0 WHERE id = @p1", comprobante, id)
         End Sub
     End Class
 
