@@ -5,4 +5,4 @@ cd "$(dirname "$0")/.."
 bash scripts/db.sh base
 dotnet build src/base.vbproj -nologo -v q
 mkdir -p "$HOME/Desktop"
-LANG=es_AR.UTF-8 MONO_IOMAP=all exec mono src/bin/Debug/net48/base.exe
+LANG=es_AR.UTF-8 MONO_IOMAP=all MONO_WINFORMS_XIM_STYLE=disabled exec mono src/bin/Debug/net48/base.exe

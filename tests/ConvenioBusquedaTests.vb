@@ -66,6 +66,9 @@ Public Class ConvenioBusquedaTests
             Assert.Empty(Cuotas(lst, otra))
             Assert.Equal(String.Format("Total Convenio: {0:c}", lst.Sum(Function(l) l.v_Importe)), frm.lblTotal.Text)
             Assert.Equal("Total Registro: " & lst.Count, frm.lblTotalReg.Text)
+            ' Buscar otra vez en la misma ventana rehace los totales.
+            Datos.SinDialogos(Sub() Datos.Invocar(frm, "btnBuscarProceso_Click", Nothing, Nothing))
+            Assert.Equal("Total Registro: " & lst.Count, frm.lblTotalReg.Text)
         End Using
     End Sub
 
