@@ -8,7 +8,7 @@ Imports modReportes
 Public Class ConvenioBancosTests
 
     Private Shared ReadOnly azar As New Random
-    Private ent As Integer
+    Private ent As Integer, cuenta As Integer
     Private fac As factura
     Private cls As New ClsConvenios
 
@@ -19,7 +19,8 @@ Public Class ConvenioBancosTests
     Private Function Generar(formaPagoId As Integer, cbu As String, accion As Action, archivo As String) As String()
         ent = NuevoCliente("CLIENTE " & formaPagoId, azar.Next(10000000, 99999999), cbu)
         fac = NuevaFactura(ent, formaPagoId, 123.45D, 1, ClsMain.FechaHoy)
-        cls.CuentaCorriente(ClsMain.FechaHoy, ClsEnumerados.Instancia.Formas_Pago.Find(Function(f) f.id = formaPagoId).cuenta_id, False, Nothing)
+        cuenta = ClsEnumerados.Instancia.Formas_Pago.Find(Function(f) f.id = formaPagoId).cuenta_id
+        cls.CuentaCorriente(ClsMain.FechaHoy, cuenta, False, Nothing)
         cls.lstLibroDiario.RemoveAll(Function(l) l.entidad_id <> ent)
         SinDialogos(accion)
         Dim ruta As String = Path.Combine(FileIO.SpecialDirectories.Desktop, archivo)
@@ -29,7 +30,8 @@ Public Class ConvenioBancosTests
     End Function
 
     ''' <summary>
-    ''' Pone el codigo de respuesta en la linea, la pasa por el lector y controla lo leido.
+    ''' Pone el codigo de respuesta en la linea, la pasa por el lector y controla lo leido: el cliente, el
+    ''' importe, aceptado, y la cuenta del convenio de la cuota.
     ''' </summary>
     Private Function Leer(lector As String, linea As String, pos As Integer, codigo As String, Optional nbch As Boolean = False) As ArchivoRespBco
         Dim rend As New ClsRendiciones
@@ -39,6 +41,7 @@ Public Class ConvenioBancosTests
         Assert.Equal(ent, r.Entidad.id)
         Assert.Equal(123.45D, r.Importe)
         Assert.Equal("SI", r.Confirmado)
+        Assert.Equal(cuenta.ToString, r.CuentaConvenio)
         Return r
     End Function
 
@@ -55,12 +58,10 @@ Public Class ConvenioBancosTests
     End Sub
 
     <Fact>
-    Sub BancoCtesDDVuelveConLaCuentaDelDebitoDirecto()
+    Sub BancoCtesDDVuelveConClienteFacturaEImporte()
         Dim errores As Integer, mjErr As String = ""
         Dim archivo = Generar(2, Cbu("094"), Sub() cls.ArchBancoCtesDD(ClsMain.FechaHoy, errores, mjErr), "BcoCtesDD_" & ClsMain.FechaHoy.ToString("yyyyMMdd") & ".txt")
-        Dim r = Leer("ImportarArchivoBcoCtes", archivo.Single, 173, "ACE")
-        Assert.Equal(fac.id, r.Factura.id)
-        Assert.Equal("11410002", r.CuentaConvenio)
+        Assert.Equal(fac.id, Leer("ImportarArchivoBcoCtes", archivo.Single, 173, "ACE").Factura.id)
     End Sub
 
     <Fact>
