@@ -28,7 +28,7 @@ Partial Public Class ClsConvenios
         Dim lineas As New List(Of String) From {"5200" & vto.ToString("yyyyMMdd") & lote}
         For Each l As libro_diario In CuotasConDato(Function(x) x.vCbuEntidad = 0, errores)
             lineas.Add("6" & Space(24) & Numero(Centavos(l), 14) & Numero(l.Proceso.factura_id, 14) & Space(1) &
-                       Numero(l.entidad_id, 22) & Space(18))
+                       Numero(l.entidad_id, 22) & Space(3) & Space(15))
         Next
         EscribirArchivo("BCOENTRERIOS_" & vto.ToString("yyyyMMdd") & "_" & lote & ".txt", lineas)
     End Sub

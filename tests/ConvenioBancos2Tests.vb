@@ -83,18 +83,14 @@ Public Class ConvenioBancos2Tests
         Assert.EndsWith("(rechazado) 0,00", x.Resp.DescripcionConfirmacion)
     End Sub
 
-    <Fact>
-    Sub GaliciaEscribeCbuFacturaImporteYVencimiento()
+    <Theory>
+    <InlineData(14, "GALICIA_20260406_2.txt")>
+    <InlineData(16, "COMAFI_11410035_20260406_2.txt")>
+    Sub GaliciaYComafiEscribenCbuFacturaImporteYVencimiento(formaPagoId As Integer, archivo As String)
         Dim errores As Integer
-        Dim g = Generar(14, "GALICIA_20260406_2.txt", Sub(c) c.GenerarArchivoGalicia(Vto, errores, 2), "0070000000000000000001")
+        Dim g = Generar(formaPagoId, archivo, Sub(c) If formaPagoId = 14 Then c.GenerarArchivoGalicia(Vto, errores, 2) Else c.GenerarArchivoComafi(Vto, errores, 2),
+                        "0070000000000000000001")
         Assert.Equal("0070000000000000000001" & g.Fac.id.ToString("D15") & "000000000123456" & "20260406", g.Lineas.Single)
-    End Sub
-
-    <Fact>
-    Sub ComafiSrlEscribeElMismoRegistroConSuCuentaEnElNombre()
-        Dim errores As Integer
-        Dim g = Generar(16, "COMAFI_11410035_20260406_1.txt", Sub(c) c.GenerarArchivoComafi(Vto, errores, 1), "2990000000000000000002")
-        Assert.Equal("2990000000000000000002" & g.Fac.id.ToString("D15") & "000000000123456" & "20260406", g.Lineas.Single)
     End Sub
 
     <Fact>
