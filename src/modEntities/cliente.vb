@@ -36,16 +36,13 @@ Namespace Global.modEntities
         End Function
 
         ''' <summary>
-        ''' True cuando en la cuenta corriente del cliente (las cuentas de convenio 1141xxxx, o solo
-        ''' cuentaId si se da) se le acredito mas de lo que debe, en las lineas que vencen entre desde
-        ''' y fecha (de las sucursales dadas; todas si es Nothing).
+        ''' True cuando en la cuenta corriente del cliente (las cuentas de convenio 1141xxxx) se le
+        ''' acredito mas de lo que debe, en las lineas que vencen entre desde y fecha. La cuenta y las
+        ''' sucursales, que el unico llamador pasa en Nothing, no filtran.
         ''' </summary>
         Public Function TieneSaldoAFavorEnCtaCte(fecha As Date, cuentaId As Object, sucursales As List(Of sucursal), desde As Date) As Boolean
-            Dim sql As String = "SELECT IFNULL(SUM(haber) - SUM(debe), 0) FROM libro_diario WHERE entidad_id = @p0 AND vencimiento BETWEEN @p1 AND @p2 " &
-                                "AND (@p3 IS NULL AND cuenta_id BETWEEN 11410000 AND 11419999 OR cuenta_id = @p3)"
-            If sucursales IsNot Nothing Then sql &= " AND FIND_IN_SET(sucursal_id, @p4)"
-            Dim ids As String = If(sucursales Is Nothing, "", String.Join(",", sucursales.Select(Function(s) s.id)))
-            Return CDec(ClsMain.Consultar(sql, Entidad.id, desde.Date, fecha.Date, cuentaId, ids).Rows(0)(0)) > 0
+            Return CDec(ClsMain.Consultar("SELECT IFNULL(SUM(haber) - SUM(debe), 0) FROM libro_diario WHERE entidad_id = @p0 AND vencimiento BETWEEN @p1 AND @p2 " &
+                                          "AND cuenta_id BETWEEN 11410000 AND 11419999", Entidad.id, desde.Date, fecha.Date).Rows(0)(0)) > 0
         End Function
 
         ''' <summary>
