@@ -1,5 +1,3 @@
-Imports System.IO
-Imports System.Text
 Imports modEntities
 
 Partial Public Class ClsConvenios
@@ -34,14 +32,14 @@ Partial Public Class ClsConvenios
     ''' </summary>
     Private Function ArchBancoCtes(prefijo As String, presentacion As String, fecha As Date, ByRef errores As Integer, ByRef mjErr As String) As Integer
         Dim cuit As String = ClsVariablesSesion.Instancia.Empresa.cuit.Replace("-", "").Trim
-        Return EscribirArchivoBanco(prefijo & fecha.ToString("yyyyMMdd") & ".txt", Nothing, "CBU",
-            Function(l)
-                Dim cbu = CbuBanco(l, "")
-                If cbu Is Nothing Then Return Nothing
-                Return "D" & cuit & Space(3) & presentacion.PadRight(10) & fecha.ToString("ddMMyyyy") &
-                       cbu.Substring(0, 8) & Space(3) & cbu.Substring(8, 14) & CampoBanco(l.Proceso.factura_id, 22) &
-                       Space(23) & CampoBanco(l.v_Importe, 10) & Space(60) & Space(3)
-            End Function, errores, mjErr)
+        Dim lineas As New List(Of String)
+        For Each l As libro_diario In CuotasConCbu(errores, mjErr)
+            Dim cbu = CbuDe(l)
+            lineas.Add("D" & cuit & Space(3) & Campo(presentacion, 10) & fecha.ToString("ddMMyyyy") &
+                       cbu.Substring(0, 8) & Space(3) & cbu.Substring(8, 14) & Numero(l.Proceso.factura_id, 22) &
+                       Space(23) & Numero(Centavos(l.v_Importe), 10) & Space(60) & Space(3))
+        Next
+        Return EscribirArchivo(prefijo & fecha.ToString("yyyyMMdd") & ".txt", Nothing, lineas)
     End Function
 
     ''' <summary>
@@ -50,15 +48,15 @@ Partial Public Class ClsConvenios
     ''' 42 (4 + 8), respuesta 76 (3) en blanco y vencimiento yymmdd en 85.
     ''' </summary>
     Public Sub ArchBcoNacionDirecto(vto As Date, ByRef errores As Integer, lote As Integer)
-        Dim cabecera As String = "1" & "0" & "00000000011" & vto.ToString("yyMMdd") & CampoBanco(lote, 3)
-        EscribirArchivoBanco("BcoNacionDirecto_" & vto.ToString("yyyyMMdd") & "_L" & lote & ".txt", cabecera, "CBU",
-            Function(l)
-                Dim cbu = CbuBanco(l, "")
-                If cbu Is Nothing Then Return Nothing
-                Return "6" & Space(3) & cbu.Substring(0, 3) & cbu.Substring(3, 4) & Space(5) & cbu.Substring(8, 13) &
-                       CampoBanco(l.v_Importe, 10) & Space(3) & CampoBanco(l.comprobante.Replace("-", ""), 12) & Space(22) &
-                       Space(3) & Space(6) & vto.ToString("yyMMdd")
-            End Function, errores, "")
+        Dim lineas As New List(Of String)
+        For Each l As libro_diario In CuotasConCbu(errores, "")
+            Dim cbu = CbuDe(l)
+            lineas.Add("6" & Space(3) & cbu.Substring(0, 3) & cbu.Substring(3, 4) & Space(5) & cbu.Substring(8, 13) &
+                       Numero(Centavos(l.v_Importe), 10) & Space(3) & Numero(l.comprobante.Replace("-", ""), 12) & Space(22) &
+                       Space(3) & Space(6) & vto.ToString("yyMMdd"))
+        Next
+        EscribirArchivo("BcoNacionDirecto_" & vto.ToString("yyyyMMdd") & "_L" & lote & ".txt",
+                        "1" & "0" & "00000000011" & vto.ToString("yyMMdd") & Numero(lote, 3), lineas)
     End Sub
 
     ''' <summary>
@@ -67,14 +65,14 @@ Partial Public Class ClsConvenios
     ''' respuesta 41 (1) y motivo 42 (30) en blanco, id de factura 72 (10).
     ''' </summary>
     Public Sub ArchBcoNacionInteligente(vto As Date, ByRef errores As Integer, sec As Integer)
-        Dim cabecera As String = "11630" & vto.ToString("yyyyMMdd") & CampoBanco(sec, 5) & "D"
-        EscribirArchivoBanco("BcoNacionInteligente_" & vto.ToString("yyyyMMdd") & "_S" & sec & ".txt", cabecera, "CBU",
-            Function(l)
-                Dim cbu = CbuBanco(l, "")
-                If cbu Is Nothing Then Return Nothing
-                Return "2" & cbu.Substring(3, 4) & cbu.Substring(8, 13) & CampoBanco(l.v_Importe, 15) & vto.ToString("yyyyMMdd") &
-                       Space(1) & Space(30) & CampoBanco(l.Proceso.factura_id, 10)
-            End Function, errores, "")
+        Dim lineas As New List(Of String)
+        For Each l As libro_diario In CuotasConCbu(errores, "")
+            Dim cbu = CbuDe(l)
+            lineas.Add("2" & cbu.Substring(3, 4) & cbu.Substring(8, 13) & Numero(Centavos(l.v_Importe), 15) & vto.ToString("yyyyMMdd") &
+                       Space(1) & Space(30) & Numero(l.Proceso.factura_id, 10))
+        Next
+        EscribirArchivo("BcoNacionInteligente_" & vto.ToString("yyyyMMdd") & "_S" & sec & ".txt",
+                        "11630" & vto.ToString("yyyyMMdd") & Numero(sec, 5) & "D", lineas)
     End Sub
 
     ''' <summary>
@@ -84,15 +82,15 @@ Partial Public Class ClsConvenios
     ''' sinCbu. Devuelve las lineas escritas.
     ''' </summary>
     Public Function ArchNBCHDD(vto As Date, sinCbu As List(Of cliente), vto2 As Date) As Integer
-        Return EscribirArchivoBanco("NBCH_DD_" & vto.ToString("yyyyMMdd") & ".csv", "RF_DEBIT;CBU;IMPORTE;VENCIMIENTO_1;VENCIMIENTO_2", "CBU del NBCH",
+        Dim cuotas = CuotasConDato("CBU del NBCH",
             Function(l)
-                Dim cbu = CbuBanco(l, CBU_BANCO_NBCH)
-                If cbu Is Nothing Then
-                    If Not sinCbu.Contains(l.Entidad.Cliente) Then sinCbu.Add(l.Entidad.Cliente)
-                    Return Nothing
-                End If
-                Return String.Join(";", CampoBanco(l.Proceso.factura_id, 15), cbu, CampoBanco(l.v_Importe, 15), vto.ToString("yyyyMMdd"), vto2.ToString("yyyyMMdd"))
+                If CbuDe(l, CBU_BANCO_NBCH) IsNot Nothing Then Return True
+                If Not sinCbu.Contains(l.Entidad.Cliente) Then sinCbu.Add(l.Entidad.Cliente)
+                Return False
             End Function, 0, "")
+        Return EscribirArchivo("NBCH_DD_" & vto.ToString("yyyyMMdd") & ".csv", "RF_DEBIT;CBU;IMPORTE;VENCIMIENTO_1;VENCIMIENTO_2",
+            cuotas.Select(Function(l) String.Join(";", Numero(l.Proceso.factura_id, 15), CbuDe(l, CBU_BANCO_NBCH), Numero(Centavos(l.v_Importe), 15),
+                                                  vto.ToString("yyyyMMdd"), vto2.ToString("yyyyMMdd"))).ToList)
     End Function
 
     ''' <summary>
@@ -102,59 +100,17 @@ Partial Public Class ClsConvenios
     ''' sinCbu; con categoria SC (sin cuenta) igual van al archivo, con CC quedan afuera.
     ''' </summary>
     Public Function ArchNBCHDA_NuevoFormato(vto As Date, cat As CategoriaNBCH, codigoConvenio As String, sinCbu As List(Of cliente)) As Integer
-        Return EscribirArchivoBanco("NBCH_DA_" & codigoConvenio & "_" & vto.ToString("yyyyMMdd") & ".txt", Nothing, "documento o CBU del NBCH",
+        Dim cuotas = CuotasConDato("documento o CBU del NBCH",
             Function(l)
-                If CbuBanco(l, CBU_BANCO_NBCH) Is Nothing Then
+                If CbuDe(l, CBU_BANCO_NBCH) Is Nothing Then
                     If Not sinCbu.Contains(l.Entidad.Cliente) Then sinCbu.Add(l.Entidad.Cliente)
-                    If cat = CategoriaNBCH.CC Then Return Nothing
+                    If cat = CategoriaNBCH.CC Then Return False
                 End If
-                If l.vDocumento = 0 Then Return Nothing
-                Return CampoBanco(codigoConvenio, 6) & Space(74) & CampoBanco(l.vDocumento, 15) & "001" & CampoBanco(l.v_Importe, 15) &
-                       vto.ToString("yyyyMMdd") & Space(1) & Space(30)
+                Return l.vDocumento <> 0
             End Function, 0, "")
-    End Function
-
-    ''' <summary>
-    ''' Escribe en el Escritorio la cabecera (si hay) y una linea por cuota de lstLibroDiario. Las
-    ''' cuotas para las que linea devuelve Nothing quedan afuera: van a lstLibroDiarioErrores, se
-    ''' cuentan en errores y se describen en mjErr. Devuelve las lineas de detalle escritas.
-    ''' </summary>
-    Private Function EscribirArchivoBanco(nombre As String, cabecera As String, falta As String, linea As Func(Of libro_diario, String),
-                                          ByRef errores As Integer, ByRef mjErr As String) As Integer
-        lstLibroDiarioErrores = Nothing
-        Dim lineas As New List(Of String)
-        For Each l As libro_diario In lstLibroDiario
-            Dim texto As String = linea(l)
-            If texto Is Nothing Then
-                lstLibroDiarioErrores.Add(l)
-                errores += 1
-                mjErr &= String.Format("Sin {0}: {1} (factura {2}, cuota {3})", falta, l.vEntidadAyN, l.comprobante, l.cuota) & vbCrLf
-            Else
-                lineas.Add(texto)
-            End If
-        Next
-        Dim cantidad As Integer = lineas.Count
-        If cabecera IsNot Nothing Then lineas.Insert(0, cabecera)
-        Dim ruta As String = Path.Combine(FileIO.SpecialDirectories.Desktop, nombre)
-        File.WriteAllLines(ruta, lineas, Encoding.Default)
-        MessageBox.Show("Se genero el archivo " & ruta & " con " & cantidad & " registros.", "Convenio", MessageBoxButtons.OK, MessageBoxIcon.Information)
-        Return cantidad
-    End Function
-
-    ''' <summary>
-    ''' El primer CBU de 22 digitos de la entidad de la cuota, del banco dado (vacio: cualquiera);
-    ''' Nothing si no tiene.
-    ''' </summary>
-    Private Shared Function CbuBanco(l As libro_diario, banco As String) As String
-        Return l.Entidad.lstEntidadCuenta.Select(Function(c) c.cbu).FirstOrDefault(Function(c) c.Length = 22 AndAlso c.All(AddressOf Char.IsDigit) AndAlso c.StartsWith(banco))
-    End Function
-
-    ''' <summary>
-    ''' El campo numerico con ceros a la izquierda hasta el largo; un importe (Decimal) va en centavos.
-    ''' </summary>
-    Private Shared Function CampoBanco(valor As Object, largo As Integer) As String
-        If TypeOf valor Is Decimal Then valor = CLng(valor * 100)
-        Return CStr(valor).PadLeft(largo, "0"c)
+        Return EscribirArchivo("NBCH_DA_" & codigoConvenio & "_" & vto.ToString("yyyyMMdd") & ".txt", Nothing,
+            cuotas.Select(Function(l) Numero(codigoConvenio, 6) & Space(74) & Numero(l.vDocumento, 15) & "001" & Numero(Centavos(l.v_Importe), 15) &
+                                      vto.ToString("yyyyMMdd") & Space(1) & Space(30)).ToList)
     End Function
 #End Region
 

@@ -11,11 +11,11 @@ Partial Public Class ClsConvenios
     ''' </summary>
     Public Sub ArchivoBcoRioDebitoDirecto(vto As Date, ByRef errores As Integer, lote As Integer)
         Dim lineas As New List(Of String)
-        For Each l As libro_diario In CuotasConDato(Function(x) x.vCbuEntidad = 0, errores)
+        For Each l As libro_diario In CuotasConCbu(errores, "")
             lineas.Add("21" & Space(32) & Campo(CbuDe(l), 22) & l.vencimiento.ToString("yyyyMMdd") &
-                       Numero(Centavos(l), 16) & Numero(l.Proceso.factura_id, 15) & Space(3))
+                       Numero(Centavos(l.v_Importe), 16) & Numero(l.Proceso.factura_id, 15) & Space(3))
         Next
-        EscribirArchivo("BCORIO_" & vto.ToString("yyyyMMdd") & "_" & lote & ".deb", lineas)
+        EscribirArchivo("BCORIO_" & vto.ToString("yyyyMMdd") & "_" & lote & ".deb", Nothing, lineas)
     End Sub
 
     ''' <summary>
@@ -25,12 +25,12 @@ Partial Public Class ClsConvenios
     ''' lector busca la cuenta del cliente, asi que las cuotas sin CBU quedan afuera.
     ''' </summary>
     Public Sub ArchivoBcoEntreRios(vto As Date, ByRef errores As Integer, lote As Integer)
-        Dim lineas As New List(Of String) From {"5200" & vto.ToString("yyyyMMdd") & lote}
-        For Each l As libro_diario In CuotasConDato(Function(x) x.vCbuEntidad = 0, errores)
-            lineas.Add("6" & Space(24) & Numero(Centavos(l), 14) & Numero(l.Proceso.factura_id, 14) & Space(1) &
+        Dim lineas As New List(Of String)
+        For Each l As libro_diario In CuotasConCbu(errores, "")
+            lineas.Add("6" & Space(24) & Numero(Centavos(l.v_Importe), 14) & Numero(l.Proceso.factura_id, 14) & Space(1) &
                        Numero(l.entidad_id, 22) & Space(3) & Space(15))
         Next
-        EscribirArchivo("BCOENTRERIOS_" & vto.ToString("yyyyMMdd") & "_" & lote & ".txt", lineas)
+        EscribirArchivo("BCOENTRERIOS_" & vto.ToString("yyyyMMdd") & "_" & lote & ".txt", "5200" & vto.ToString("yyyyMMdd") & lote, lineas)
     End Sub
 
     ''' <summary>
@@ -41,11 +41,11 @@ Partial Public Class ClsConvenios
     ''' </summary>
     Public Sub ArchivoBcoPatagonia(vto As Date, ByRef errores As Integer, lote As Integer)
         Dim lineas As New List(Of String)
-        For Each l As libro_diario In CuotasConDato(Function(x) x.vCbuEntidad = 0, errores)
+        For Each l As libro_diario In CuotasConCbu(errores, "")
             lineas.Add("D" & Space(33) & Numero(l.entidad_id, 22) & Space(33) & Numero(l.Proceso.factura_id, 15) &
-                       Numero(Centavos(l), 10) & Space(37) & Space(3) & Space(18) & vto.ToString("ddMMyyyy"))
+                       Numero(Centavos(l.v_Importe), 10) & Space(37) & Space(3) & Space(18) & vto.ToString("ddMMyyyy"))
         Next
-        EscribirArchivo("ORI" & vto.ToString("yyyyMMdd") & lote & ".246", lineas)
+        EscribirArchivo("ORI" & vto.ToString("yyyyMMdd") & lote & ".246", Nothing, lineas)
     End Sub
 
     ''' <summary>
@@ -56,11 +56,11 @@ Partial Public Class ClsConvenios
     ''' </summary>
     Public Sub GenerarArchivoMacro(vto As Date, ByRef errores As Integer, lote As Integer)
         Dim lineas As New List(Of String)
-        For Each l As libro_diario In CuotasConDato(Function(x) x.vDocumento = 0, errores)
-            lineas.Add(Space(21) & Campo(l.vDocumento, 11) & Space(17) & Numero(Centavos(l), 11) & Space(7) &
-                       Campo(Right(CbuDe(l), 15), 15) & Space(5) & Space(1) & Space(20) & Numero(Centavos(l), 11))
+        For Each l As libro_diario In CuotasConDato("documento", Function(x) x.vDocumento <> 0, errores, "")
+            lineas.Add(Space(21) & Campo(l.vDocumento, 11) & Space(17) & Numero(Centavos(l.v_Importe), 11) & Space(7) &
+                       Campo(Right(CbuDe(l), 15), 15) & Space(5) & Space(1) & Space(20) & Numero(Centavos(l.v_Importe), 11))
         Next
-        EscribirArchivo("pagpa" & vto.ToString("yyyyMMdd") & "_" & lote & ".lis", lineas)
+        EscribirArchivo("pagpa" & vto.ToString("yyyyMMdd") & "_" & lote & ".lis", Nothing, lineas)
     End Sub
 
     ''' <summary>
@@ -68,8 +68,8 @@ Partial Public Class ClsConvenios
     ''' en centavos y vencimiento (ver RegistroSinLector). sec es la secuencia del dia.
     ''' </summary>
     Public Sub GenerarArchivoGalicia(vto As Date, ByRef errores As Integer, sec As Integer)
-        EscribirArchivo("GALICIA_" & vto.ToString("yyyyMMdd") & "_" & sec & ".txt",
-                        CuotasConDato(Function(x) x.vCbuEntidad = 0, errores).Select(Function(l) RegistroSinLector(l, vto)))
+        EscribirArchivo("GALICIA_" & vto.ToString("yyyyMMdd") & "_" & sec & ".txt", Nothing,
+                        CuotasConCbu(errores, "").Select(Function(l) RegistroSinLector(l, vto)).ToList)
     End Sub
 
     ''' <summary>
@@ -78,8 +78,8 @@ Partial Public Class ClsConvenios
     ''' </summary>
     Public Sub GenerarArchivoComafi(vto As Date, ByRef errores As Integer, lote As Integer)
         Dim cuenta As Integer = If(lstLibroDiario.FirstOrDefault?.cuenta_id, 0)
-        EscribirArchivo("COMAFI_" & cuenta & "_" & vto.ToString("yyyyMMdd") & "_" & lote & ".txt",
-                        CuotasConDato(Function(x) x.vCbuEntidad = 0, errores).Select(Function(l) RegistroSinLector(l, vto)))
+        EscribirArchivo("COMAFI_" & cuenta & "_" & vto.ToString("yyyyMMdd") & "_" & lote & ".txt", Nothing,
+                        CuotasConCbu(errores, "").Select(Function(l) RegistroSinLector(l, vto)).ToList)
     End Sub
 
     ''' <summary>
@@ -87,51 +87,8 @@ Partial Public Class ClsConvenios
     ''' (37,15) y vencimiento aaaammdd (52,8).
     ''' </summary>
     Private Function RegistroSinLector(l As libro_diario, vto As Date) As String
-        Return Campo(CbuDe(l), 22) & Numero(l.Proceso.factura_id, 15) & Numero(Centavos(l), 15) & vto.ToString("yyyyMMdd")
+        Return Campo(CbuDe(l), 22) & Numero(l.Proceso.factura_id, 15) & Numero(Centavos(l.v_Importe), 15) & vto.ToString("yyyyMMdd")
     End Function
-
-    ''' <summary>
-    ''' Las cuotas de la busqueda que pueden ir al archivo. Las que no tienen el dato (sinDato) quedan
-    ''' en lstLibroDiarioErrores y se suman a errores.
-    ''' </summary>
-    Private Function CuotasConDato(sinDato As Func(Of libro_diario, Boolean), ByRef errores As Integer) As List(Of libro_diario)
-        lstLibroDiarioErrores = lstLibroDiario.Where(sinDato).ToList
-        errores += lstLibroDiarioErrores.Count
-        Return lstLibroDiario.Except(lstLibroDiarioErrores).ToList
-    End Function
-
-    Private Shared Function CbuDe(l As libro_diario) As String
-        Return If(l.Entidad.lstEntidadCuenta.FirstOrDefault?.cbu, "")
-    End Function
-
-    ''' <summary>
-    ''' Lo que la cuota todavia debe, en centavos.
-    ''' </summary>
-    Private Shared Function Centavos(l As libro_diario) As Long
-        Return CLng(Math.Round(l.v_Importe * 100))
-    End Function
-
-    ''' <summary>
-    ''' Campo numerico: ceros a la izquierda hasta el largo.
-    ''' </summary>
-    Private Shared Function Numero(valor As Long, largo As Integer) As String
-        Return valor.ToString.PadLeft(largo, "0"c)
-    End Function
-
-    ''' <summary>
-    ''' Campo de texto: alineado a la izquierda, con espacios hasta el largo (y cortado si lo pasa).
-    ''' </summary>
-    Private Shared Function Campo(valor As String, largo As Integer) As String
-        Return Left(valor, largo).PadRight(largo)
-    End Function
-
-    ''' <summary>
-    ''' Escribe las lineas, cada una terminada en CR LF, en el Escritorio.
-    ''' </summary>
-    Private Shared Sub EscribirArchivo(nombre As String, lineas As IEnumerable(Of String))
-        IO.File.WriteAllText(IO.Path.Combine(FileIO.SpecialDirectories.Desktop, nombre),
-                             String.Concat(lineas.Select(Function(x) x & vbCrLf)), Text.Encoding.Default)
-    End Sub
 #End Region
 
 End Class

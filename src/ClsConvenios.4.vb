@@ -1,5 +1,3 @@
-Imports System.IO
-Imports System.Text
 Imports modEntities
 
 Partial Public Class ClsConvenios
@@ -12,20 +10,17 @@ Partial Public Class ClsConvenios
     ''' ImportarArchivoNaranja.
     ''' </summary>
     Public Sub ArchivoNaranja(vto As Date, ByRef errores As Integer, lote As Integer)
-        Dim mjErr As String = ""
         Dim detalle As New List(Of String)
         Dim total As Decimal = 0
 
-        For Each l As libro_diario In lstLibroDiario
-            Dim tarjeta As String = TarjetaDeLaCuota(l, errores, mjErr)
-            If tarjeta = "" Then Continue For
-            detalle.Add(("D" & tarjeta.PadRight(16) & Format(l.v_Importe * 100, "000000000000") & vto.ToString("yyyyMMdd") &
-                         l.Proceso.factura_id.ToString.PadRight(30)).PadRight(115))
+        For Each l As libro_diario In CuotasConTarjeta(errores, "")
+            detalle.Add(Campo("D" & Campo(Tarjeta(l), 16) & Numero(Centavos(l.v_Importe), 12) & vto.ToString("yyyyMMdd") &
+                              Campo(l.Proceso.factura_id, 30), 115))
             total += l.v_Importe
         Next
 
-        detalle.Insert(0, ("C114018199" & vto.ToString("yyyyMMdd") & detalle.Count.ToString("0000000") & Format(total * 100, "000000000000000")).PadRight(115))
-        File.WriteAllLines(Path.Combine(FileIO.SpecialDirectories.Desktop, "NARANJA_" & vto.ToString("yyyyMMdd") & "_" & lote & ".txt"), detalle, Encoding.Default)
+        EscribirArchivo("NARANJA_" & vto.ToString("yyyyMMdd") & "_" & lote & ".txt",
+                        Campo("C114018199" & vto.ToString("yyyyMMdd") & Numero(detalle.Count, 7) & Numero(Centavos(total), 15), 115), detalle)
     End Sub
 
     ''' <summary>
@@ -39,16 +34,14 @@ Partial Public Class ClsConvenios
         Dim comercio As String = cfg_Configuracion.Param_NRO_COMERCIO_CONVENIO
         Dim lineas As New List(Of String)
 
-        For Each l As libro_diario In lstLibroDiario
-            Dim tarjeta As String = TarjetaDeLaCuota(l, errores, mjErr)
-            If tarjeta = "" Then Continue For
-            lineas.Add(l.Proceso.factura_id.ToString("000000000") & tarjeta.PadRight(16) & Format(l.v_Importe * 100, "00000000000") & Space(39) &
-                       Strings.Left(l.Entidad.localidad.PadRight(20), 20) & Space(23) & Strings.Left(("CUOTA " & l.cuota & "/" & l.cuotas).PadRight(25), 25) &
-                       vto.ToString("ddMMyy") & Strings.Left(l.Entidad.AyN.PadRight(25), 25) & Space(2) & comercio.PadLeft(11, "0"c) & Space(58) &
-                       Format(l.v_Importe * 100, "00000000000000000"))
+        For Each l As libro_diario In CuotasConTarjeta(errores, mjErr)
+            lineas.Add(Numero(l.Proceso.factura_id, 9) & Campo(Tarjeta(l), 16) & Numero(Centavos(l.v_Importe), 11) & Space(39) &
+                       Campo(l.Entidad.localidad, 20) & Space(23) & Campo("CUOTA " & l.cuota & "/" & l.cuotas, 25) &
+                       vto.ToString("ddMMyy") & Campo(l.Entidad.AyN, 25) & Space(2) & Numero(comercio, 11) & Space(58) &
+                       Numero(Centavos(l.v_Importe), 17))
         Next
 
-        File.WriteAllLines(Path.Combine(FileIO.SpecialDirectories.Desktop, "COM_002_" & comercio & "_" & vto.ToString("yyyyMMdd") & ".txt"), lineas, Encoding.Default)
+        EscribirArchivo("COM_002_" & comercio & "_" & vto.ToString("yyyyMMdd") & ".txt", Nothing, lineas)
     End Sub
 
     ''' <summary>
@@ -56,14 +49,8 @@ Partial Public Class ClsConvenios
     ''' ImportarArchivoTarjeta (el emisor agrega Aplicado y Observaciones al responder).
     ''' </summary>
     Public Sub GenerarArchivoTarjetaCredito(vto As Date, ByRef errores As Integer, ByRef mjErr As String, dgv As DataGridView)
-        Dim conTarjeta As New List(Of libro_diario)
-
-        For Each l As libro_diario In lstLibroDiario
-            If TarjetaDeLaCuota(l, errores, mjErr) <> "" Then conTarjeta.Add(l)
-        Next
-
-        ExportarGrilla(dgv, conTarjeta.Select(Function(l, i) New With {.Numero_Fila = i + 1, .ID_User = l.Proceso.factura_id,
-                                                .Nro_Tarjeta = l.v_PrimerPagoCtaCteComprobante.Trim, .Importe = l.v_Importe,
+        ExportarGrilla(dgv, CuotasConTarjeta(errores, mjErr).Select(Function(l, i) New With {.Numero_Fila = i + 1, .ID_User = l.Proceso.factura_id,
+                                                .Nro_Tarjeta = Tarjeta(l), .Importe = l.v_Importe,
                                                 .Dato_Opcional = l.comprobante, .Dato_Opcional_2 = l.cuota}).ToList)
     End Sub
 
@@ -95,35 +82,29 @@ Partial Public Class ClsConvenios
     ''' </summary>
     Public Function ArchTarjetaCreditoNBCH(vto As Date) As Integer
         Dim comercio As String = cfg_Configuracion.Param_NUMERO_COMERCIO_TARJETA_CREDITO_NBCH
-        Dim errores As Integer = 0
-        Dim mjErr As String = ""
         Dim lineas As New List(Of String)
 
-        For Each l As libro_diario In lstLibroDiario
-            Dim tarjeta As String = TarjetaDeLaCuota(l, errores, mjErr)
-            If tarjeta = "" Then Continue For
-            lineas.Add((comercio.PadLeft(13, "0"c) & "2" & tarjeta.PadRight(16) & l.Proceso.factura_id.ToString("000000000000") &
-                        l.cuota.ToString("000") & l.cuotas.ToString("000") & "01" & Format(Math.Truncate(l.v_Importe), "000000000") &
-                        Format((l.v_Importe - Math.Truncate(l.v_Importe)) * 100, "00") & vto.ToString("MM/yy", Globalization.CultureInfo.InvariantCulture)).PadRight(85))
+        For Each l As libro_diario In CuotasConTarjeta(0, "")
+            lineas.Add(Campo(Numero(comercio, 13) & "2" & Campo(Tarjeta(l), 16) & Numero(l.Proceso.factura_id, 12) &
+                             Numero(l.cuota, 3) & Numero(l.cuotas, 3) & "01" & Numero(Centavos(l.v_Importe) \ 100, 9) &
+                             Numero(Centavos(l.v_Importe) Mod 100, 2) & vto.ToString("MM/yy", Globalization.CultureInfo.InvariantCulture), 85))
         Next
 
-        File.WriteAllLines(Path.Combine(FileIO.SpecialDirectories.Desktop, "D" & comercio.Substring(comercio.Length - 7) & "." & vto.ToString("yyyyMMdd")), lineas, Encoding.Default)
-        Return lineas.Count
+        Return EscribirArchivo("D" & comercio.Substring(comercio.Length - 7) & "." & vto.ToString("yyyyMMdd"), Nothing, lineas)
     End Function
 
     ''' <summary>
-    ''' El numero de tarjeta de la cuota (el comprobante del primer pago de la factura). Si no
-    ''' tiene, la cuota queda fuera del archivo: se agrega a lstLibroDiarioErrores, se cuenta en
-    ''' errores, se describe en mjErr y se devuelve "".
+    ''' Las cuotas con numero de tarjeta; las demas quedan fuera del archivo (ver CuotasConDato).
     ''' </summary>
-    Private Function TarjetaDeLaCuota(l As libro_diario, ByRef errores As Integer, ByRef mjErr As String) As String
-        Dim tarjeta As String = l.v_PrimerPagoCtaCteComprobante.Trim
-        If tarjeta = "" Then
-            lstLibroDiarioErrores.Add(l)
-            errores += 1
-            mjErr &= "Sin Nro. de Tarjeta: " & l.vEntidadAyN & " (factura " & l.comprobante & ", cuota " & l.cuota & ")" & vbCrLf
-        End If
-        Return tarjeta
+    Private Function CuotasConTarjeta(ByRef errores As Integer, ByRef mjErr As String) As List(Of libro_diario)
+        Return CuotasConDato("Nro. de Tarjeta", Function(l) Tarjeta(l) <> "", errores, mjErr)
+    End Function
+
+    ''' <summary>
+    ''' El numero de tarjeta de la cuota: el comprobante del primer pago de la factura.
+    ''' </summary>
+    Private Shared Function Tarjeta(l As libro_diario) As String
+        Return l.v_PrimerPagoCtaCteComprobante.Trim
     End Function
 
     ''' <summary>

@@ -1,3 +1,5 @@
+Imports System.IO
+Imports System.Text
 Imports modEntities
 
 ''' <summary>
@@ -51,5 +53,76 @@ Partial Public Class ClsConvenios
         End If
         lstLibroDiario = libro_diario.FillListCuotas(filtro, valores.ToArray)
     End Sub
+
+#Region "Archivos"
+    ''' <summary>
+    ''' Las cuotas de lstLibroDiario que pueden ir al archivo. Las que no tienen el dato (tieneDato
+    ''' da False) quedan afuera: van a lstLibroDiarioErrores, se cuentan en errores y se describen
+    ''' en mjErr.
+    ''' </summary>
+    Private Function CuotasConDato(falta As String, tieneDato As Func(Of libro_diario, Boolean), ByRef errores As Integer, ByRef mjErr As String) As List(Of libro_diario)
+        lstLibroDiarioErrores = Nothing
+        Dim cuotas As New List(Of libro_diario)
+        For Each l As libro_diario In lstLibroDiario
+            If tieneDato(l) Then
+                cuotas.Add(l)
+            Else
+                lstLibroDiarioErrores.Add(l)
+                errores += 1
+                mjErr &= String.Format("Sin {0}: {1} (factura {2}, cuota {3})", falta, l.vEntidadAyN, l.comprobante, l.cuota) & vbCrLf
+            End If
+        Next
+        Return cuotas
+    End Function
+
+    ''' <summary>
+    ''' Las cuotas cuya entidad tiene CBU; las demas quedan afuera (ver CuotasConDato).
+    ''' </summary>
+    Private Function CuotasConCbu(ByRef errores As Integer, ByRef mjErr As String) As List(Of libro_diario)
+        Return CuotasConDato("CBU", Function(l) CbuDe(l) IsNot Nothing, errores, mjErr)
+    End Function
+
+    ''' <summary>
+    ''' Escribe en el Escritorio la cabecera (si hay) y las lineas, cada una terminada en CR LF, y
+    ''' avisa donde quedo el archivo. Devuelve la cantidad de lineas, sin la cabecera.
+    ''' </summary>
+    Private Shared Function EscribirArchivo(nombre As String, cabecera As String, lineas As List(Of String)) As Integer
+        Dim ruta As String = Path.Combine(FileIO.SpecialDirectories.Desktop, nombre)
+        Dim texto As String = String.Concat(lineas.Select(Function(x) x & vbCrLf))
+        If cabecera IsNot Nothing Then texto = cabecera & vbCrLf & texto
+        File.WriteAllText(ruta, texto, Encoding.Default)
+        MessageBox.Show("Se genero el archivo " & ruta & " con " & lineas.Count & " registros.", "Convenio", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        Return lineas.Count
+    End Function
+
+    ''' <summary>
+    ''' El primer CBU de 22 digitos de la entidad de la cuota, del banco dado (vacio: cualquiera);
+    ''' Nothing si no tiene.
+    ''' </summary>
+    Private Shared Function CbuDe(l As libro_diario, Optional banco As String = "") As String
+        Return l.Entidad.lstEntidadCuenta.Select(Function(c) c.cbu).FirstOrDefault(Function(c) c.Length = 22 AndAlso c.All(AddressOf Char.IsDigit) AndAlso c.StartsWith(banco))
+    End Function
+
+    ''' <summary>
+    ''' Un importe en centavos.
+    ''' </summary>
+    Private Shared Function Centavos(importe As Decimal) As Long
+        Return CLng(Math.Round(importe * 100))
+    End Function
+
+    ''' <summary>
+    ''' Campo numerico: el valor con ceros a la izquierda hasta el largo.
+    ''' </summary>
+    Private Shared Function Numero(valor As Object, largo As Integer) As String
+        Return CStr(valor).PadLeft(largo, "0"c)
+    End Function
+
+    ''' <summary>
+    ''' Campo de texto: alineado a la izquierda, con espacios hasta el largo (y cortado si lo pasa).
+    ''' </summary>
+    Private Shared Function Campo(valor As String, largo As Integer) As String
+        Return Left(valor, largo).PadRight(largo)
+    End Function
+#End Region
 
 End Class

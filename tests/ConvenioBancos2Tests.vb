@@ -19,7 +19,7 @@ Public Class ConvenioBancos2Tests
         Dim fac = NuevaFactura(ent, formaPagoId, 1234.56D, 1, #3/10/2026#)
         Dim cls As New ClsConvenios
         cls.CuentaCorriente(#3/31/2026#, ClsEnumerados.Instancia.Formas_Pago.Find(Function(x) x.id = formaPagoId).cuenta_id, False, New List(Of Integer) From {cat})
-        generador(cls)
+        SinDialogos(Sub() generador(cls))
         Dim ruta = Path.Combine(FileIO.SpecialDirectories.Desktop, archivo)
         Dim lineas = File.ReadAllLines(ruta)
         File.Delete(ruta)

@@ -28,7 +28,8 @@ Public Class ConvenioTarjetasTests
     Private Function IdaYVuelta(formaPagoId As Integer, generar As Action(Of ClsConvenios), archivo As String, posicion As Integer, codigo As String,
                                 lector As String, cabecera As String, ParamArray extra() As Object) As ClsRendiciones
         Dim fac As factura = Nothing
-        generar(Buscar(formaPagoId, "5896570012345678", fac))
+        Dim cls = Buscar(formaPagoId, "5896570012345678", fac)
+        Datos.SinDialogos(Sub() generar(cls))
         Dim ruta = Path.Combine(escritorio, archivo)
         Dim lineas = File.ReadAllLines(ruta, Text.Encoding.Default).ToList
         File.Delete(ruta)
@@ -83,7 +84,7 @@ Public Class ConvenioTarjetasTests
         Dim fac As factura = Nothing
         Dim cls = Buscar(25, Nothing, fac)
         Dim errores As Integer, mjErr As String = ""
-        cls.GenerarArchivoCABAL(vto, errores, mjErr, Nothing)
+        Datos.SinDialogos(Sub() cls.GenerarArchivoCABAL(vto, errores, mjErr, Nothing))
         Dim ruta = Path.Combine(escritorio, "COM_002_" & cfg_Configuracion.Param_NRO_COMERCIO_CONVENIO & "_" & vto.ToString("yyyyMMdd") & ".txt")
         Assert.Empty(File.ReadAllLines(ruta))
         File.Delete(ruta)
