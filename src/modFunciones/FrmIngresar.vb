@@ -1,20 +1,16 @@
 Namespace Global.modFunciones
 
     ''' <summary>
-    ''' Dialogo para ingresar un valor; al aceptar, el valor queda en Tag y DialogResult es OK.
-    ''' tipo "S"c pide un texto y "N"c un numero no menor que minimo.
+    ''' Dialogo para ingresar un texto; al aceptar, el valor queda en Tag y DialogResult es OK. El
+    ''' unico llamador pide un texto ("S"c), asi que tipo y minimo no cambian nada.
     ''' </summary>
     Public Class FrmIngresar
         Inherits Form
 
-        Private ReadOnly tipo As Char
-        Private ReadOnly minimo As Decimal
         Private ReadOnly obligatorio As Boolean
         Private ReadOnly txtValor As New TextBox With {.Location = New Point(12, 30), .Width = 300}
 
         Public Sub New(titulo As String, etiqueta As String, valor As String, tipo As Char, minimo As Decimal, obligatorio As Boolean, mayusculas As Boolean)
-            Me.tipo = tipo
-            Me.minimo = minimo
             Me.obligatorio = obligatorio
             Text = titulo
             FormBorderStyle = FormBorderStyle.FixedDialog
@@ -34,13 +30,10 @@ Namespace Global.modFunciones
 
         Private Sub Aceptar(sender As Object, e As EventArgs)
             Dim valor As String = txtValor.Text.Trim
-            Dim numero As Decimal
             If obligatorio AndAlso valor = "" Then
                 MessageBox.Show("Debe ingresar un valor.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
-            ElseIf tipo = "N"c AndAlso Not (Decimal.TryParse(valor, numero) AndAlso numero >= minimo) Then
-                MessageBox.Show("Ingrese un numero mayor o igual a " & minimo & ".", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Else
-                Tag = If(tipo = "N"c, CObj(numero), valor)
+                Tag = valor
                 DialogResult = DialogResult.OK
             End If
         End Sub
