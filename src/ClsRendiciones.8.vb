@@ -53,9 +53,11 @@ Partial Friend Class ClsRendiciones
 
 
                             FacturaFila.FillByfactura(.FacturaId, ClsVariablesSesion.Instancia.getConn)
+                            .Factura = FacturaFila
                             ' The agreement account comes from the first payment only. An invoice
                             ' with no payments makes First throw and ends the whole load.
                             .CuentaConvenio = FacturaFila.lst_Pago.First.Forma_pago.cuenta_id
+                            .CuentaCredito = parametro.GetValor("CTA_CREDITO_TARJETA", "11210002", "CUENTA CREDITO DONDE LE DEPOSITAN LAS RENDICIONES DE LAS TARJETAS")
 
                             If MiRow("Nro Tarjeta") IsNot DBNull.Value Then
                                 .NroTarjeta = CStr(MiRow("Nro Tarjeta"))

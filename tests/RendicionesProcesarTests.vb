@@ -149,4 +149,24 @@ Public Class RendicionesProcesarTests
         Assert.True(cls.Arch_procesado(fecha, cuentaCredito))
     End Sub
 
+    <Fact>
+    Sub LaTablaDeMigracionSeCobraEnLaCuentaDeTarjetas()
+        Dim dni = NuevoDni()
+        Dim ent = NuevoCliente("MIGRACION VISA", dni)
+        Dim fac = NuevaFactura(ent, 10, 1500D, 2, Today)
+        ClsMain.Ejecutar(Nothing, "INSERT INTO tarjetaclientes VALUES (@p0, 555)", dni)
+        ClsMain.Ejecutar(Nothing, "INSERT INTO tarjetavisa VALUES (555, @p0, 2, '4509000000000001', 1500, 'Yes', 'APROBADO')", fac.nro_factura)
+        Dim cls As New ClsRendiciones
+        cls.CargarTablaMigracion()
+        Dim linea = cls.lstArchivoRespBco.Single(Function(l) l.FacturaId = CStr(fac.id))
+        Assert.Equal(New Object() {"SI", ent}, {linea.Confirmado, linea.Entidad.id})
+        Assert.False(cls.Arch_procesado(linea.FechaRendicion, linea.CuentaCredito))
+
+        Assert.Equal(1500D, Procesar(cls))
+
+        Assert.True(Cuotas(fac)(0).conciliado)
+        Dim procesoId = ClsMain.Consultar("SELECT proceso_id FROM rendicion_proceso WHERE factura_id = @p0", fac.id).Rows(0)(0)
+        Assert.Single(libro_diario.FillList("SELECT * FROM libro_diario WHERE proceso_id = @p0", procesoId), Function(l) l.cuenta_id = 11210002 AndAlso l.debe = 1500D)
+    End Sub
+
 End Class
