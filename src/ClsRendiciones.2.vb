@@ -203,7 +203,7 @@ Partial Class ClsRendiciones
                     Me.lstArchivoRespBco.Add(archivoResp)
                 End If
             Else
-                Dim texto As String = "Falta dar de alta el cliente CBU Nº: " & archivoResp.Cbu
+                Dim texto As String = "Falta dar de alta el cliente CBU Nº: " & linea.Substring(4, 3) & linea.Substring(7, 4) & linea.Substring(16, 13)
                 .ErrorEntidad = "SI"
                 My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop & "/" & "Errores_" & Me.FechaHoy.ToString.Replace("/", "-").ToString.Replace(":", "") & ".txt", texto & vbNewLine & linea & vbNewLine & vbNewLine, True)
             End If

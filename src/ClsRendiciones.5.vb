@@ -381,7 +381,7 @@ Partial Friend Class ClsRendiciones
                 ' First throws when the entity has no accounts.
                 .Cbu = .Entidad.lstEntidadCuenta.First.cbu
                 .CuentaConvenio = parametro.GetValor("CTA_CONVENIO_BCO_PATAGONIA", "11410020", "CUENTA CONVENIO BCO PATAGONIA PARA CTA CTE")
-                .CuentaCredito = parametro.GetValor("CTA_CREDITO_BCONACION", "11210020", "CUENTA CREDITO BCO PATAGONIA PARA LA RENDICION")
+                .CuentaCredito = parametro.GetValor("CTA_CREDITO_BCO_PATAGONIA", "11210020", "CUENTA CREDITO BCO PATAGONIA PARA LA RENDICION")
                 .DescripcionConvenio = "BCO PATAGONIA"
 
                 .Importe = CDec(linea.Substring(104, 10))
@@ -404,9 +404,9 @@ Partial Friend Class ClsRendiciones
                     .Factura = f
                     .CodigoConfirmacion = linea.Substring(151, 3)
                     'FECHA ARCHIVO (172, 8) DDMMAAAA
-                    Dim p1 As String = linea.Substring(172, 2)
-                    Dim p2 As String = linea.Substring(174, 2)
-                    Dim p3 As String = linea.Substring(176, 4)
+                    Dim p1 As String = linea.Substring(172, 2).Trim
+                    Dim p2 As String = linea.Substring(174, 2).Trim
+                    Dim p3 As String = linea.Substring(176, 4).Trim
                     If p1.Length > 0 And p2.Length > 0 And p3.Length > 0 Then
                         ' DateSerial rolls out-of-range parts forward instead of throwing, so day
                         ' 32 of month 01 becomes day 1 of month 02.
@@ -429,6 +429,7 @@ Partial Friend Class ClsRendiciones
                     .CodigoConfirmacion = "R999" 'le doy codigo de error para que se pueda recuperar la descripcion y que lo acredite
                     .Confirmado = "NO"
                     .DescripcionConfirmacion = SeleccionarErrorBcos(.CodigoConfirmacion) & " (" & idcobro & ")"
+                    .FechaRendicion = ClsMain.FechaHoy
 
                 End If
 
@@ -438,7 +439,7 @@ Partial Friend Class ClsRendiciones
 
             Else
 
-                Dim msg2 = "Falta dar de alta el cliente CBU Nº: " & .Cbu
+                Dim msg2 = "Falta dar de alta el cliente CBU Nº: " & CuentaCliente
 
                 .ErrorEntidad = "SI"
 

@@ -70,6 +70,7 @@ Partial Class ClsRendiciones
                         .CodigoConfirmacion = "R999"
                         .Confirmado = "NO"
                         .DescripcionConfirmacion = SeleccionarErrorBcos(.CodigoConfirmacion) & " (" & facturaId & ")"
+                        .FechaRendicion = FechaHoy
                     End If
 
                     ' Added on both the found and not-found invoice paths, so an unknown invoice
@@ -86,7 +87,7 @@ Partial Class ClsRendiciones
 
                 End If
             Else
-                Dim mensaje As String = "Falta dar de alta el cliente CBU Nº: " & .Cbu
+                Dim mensaje As String = "Falta dar de alta el cliente CBU Nº: " & entidadId
                 .ErrorEntidad = "SI"
                 Dim archivoError = "Errores_" & FechaHoy.ToString.Replace("/", "-").ToString.Replace(":", "") & ".txt"
                 My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop & "/" & archivoError, mensaje & vbNewLine & linea & vbNewLine & vbNewLine, True)

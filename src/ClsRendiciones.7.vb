@@ -340,6 +340,7 @@ Partial Friend Class ClsRendiciones
                     .CodigoConfirmacion = "R999"
                     .Confirmado = "NO"
                     .DescripcionConfirmacion = SeleccionarErrorBcos(.CodigoConfirmacion) & " (" & ComprobanteNro & ")"
+                    .FechaRendicion = FechaHoy
 
                 End If
 
@@ -347,7 +348,7 @@ Partial Friend Class ClsRendiciones
                 lstArchivoRespBco.Add(objArchivo)
 
             Else
-                Dim strError As String = "Falta dar de alta el cliente CBU Nº: " & .Cbu
+                Dim strError As String = "Falta dar de alta el cliente CBU Nº: " & ClienteCuit
                 .ErrorEntidad = "SI"
                 ' Slashes and colons are removed so the date forms a valid file name. Errors are
                 ' appended to the file.

@@ -169,11 +169,11 @@ Partial Friend Class ClsRendiciones
                                         ' Banco de Corrientes lines set no flag: each line is
                                         ' tested and imported on its own.
                                         If (Not esInicio And Not esDetalle And Not esControl And Not esFin) Then
-                                            ' Lines of 2 to 11 characters throw here, and the
-                                            ' outer Catch then skips all remaining files.
-                                            ValorTres = sCadena.Substring(0, 12) & ""
+                                            ' Mid reads lines shorter than the tested fields
+                                            ' without throwing.
+                                            ValorTres = Mid(sCadena, 1, 12) & ""
                                             ValorTres = ValorTres.Trim
-                                            ValorCinco = sCadena.Substring(0, 6).TrimStart("0").Trim
+                                            ValorCinco = Mid(sCadena, 1, 6).TrimStart("0").Trim
                                             ' The first match wins, so the NBCH convenio codes are
                                             ' checked before the Banco de Corrientes IDs and the
                                             ' fixed header patterns.
@@ -183,13 +183,13 @@ Partial Friend Class ClsRendiciones
                                                 ImportarArchivoNbch(sCadena, False, Archivos)
                                             ElseIf ValorTres = BcoCtesConvenioID Or ValorTres = BcoCtesConvenioIDRechazo Then
                                                 ImportarArchivoBcoCtes(sCadena, Archivos)
-                                            ElseIf sCadena.Substring(0, 1) = "1" AndAlso sCadena.Substring(2, 11) = "00000000011" Then
+                                            ElseIf sCadena.Substring(0, 1) = "1" AndAlso Mid(sCadena, 3, 11) = "00000000011" Then
                                                 esInicio = True
-                                            ElseIf sCadena.Substring(0, 1) = "1" AndAlso (sCadena.Substring(1, 4) = "1630" And sCadena.Substring(18, 1) = "D") Then
+                                            ElseIf sCadena.Substring(0, 1) = "1" AndAlso (Mid(sCadena, 2, 4) = "1630" And Mid(sCadena, 19, 1) = "D") Then
                                                 esDetalle = True
-                                            ElseIf sCadena.Substring(0, 1) = "C" AndAlso sCadena.Substring(1, 9) = "114018199" Then
+                                            ElseIf sCadena.Substring(0, 1) = "C" AndAlso Mid(sCadena, 2, 9) = "114018199" Then
                                                 esControl = True
-                                            ElseIf sCadena.Substring(0, 4) = "5200" Then
+                                            ElseIf Mid(sCadena, 1, 4) = "5200" Then
                                                 esFin = True
                                             ElseIf NombreArchivo.StartsWith(String.Format("COM_002_{0}", cfg_Configuracion.Param_NRO_COMERCIO_CONVENIO)) Then
                                                 If (lngCtaCreditoCabal > 0) Then
@@ -229,6 +229,7 @@ Partial Friend Class ClsRendiciones
                                     System.Windows.Forms.Application.DoEvents()
                                     sCadena = reader.ReadLine()
                                 End While
+                                reader.Dispose()
 
                                 ' Disposes the folder dialog after a file is read in this branch.
                                 ' SelectedPath and the file list were taken earlier, so later
@@ -392,6 +393,7 @@ Partial Friend Class ClsRendiciones
                                 System.Windows.Forms.Application.DoEvents()
                                 sCadena = reader.ReadLine()
                             End While
+                            reader.Dispose()
 
                             frm_explorer.Dispose()
                             Formulario.Close()
@@ -426,6 +428,7 @@ Partial Friend Class ClsRendiciones
                                 System.Windows.Forms.Application.DoEvents()
                                 sCadena = reader.ReadLine()
                             End While
+                            reader.Dispose()
 
                             frm_explorer.Dispose()
                             Formulario.Close()
@@ -459,6 +462,7 @@ Partial Friend Class ClsRendiciones
                                 System.Windows.Forms.Application.DoEvents()
                                 sCadena = reader.ReadLine()
                             End While
+                            reader.Dispose()
 
                             frm_explorer.Dispose()
                             Formulario.Close()
@@ -515,6 +519,8 @@ Partial Friend Class ClsRendiciones
         Catch ex As Exception
             Return Nothing
 
+        Finally
+            cnExcel.Close()
         End Try
 
     End Function

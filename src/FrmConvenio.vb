@@ -63,13 +63,14 @@ Public Class FrmConvenio
 
     Private Sub CargarComboCategoriasClientes()
         Dim lstCateCli As New List(Of cliente_categoria)
-        ' The parameter is a comma-separated list of category ids. A non-numeric or empty entry,
-        ' such as "1,,2", makes Convert.ToInt32 throw and stops the form from loading.
+        ' The parameter is a comma-separated list of category ids. Empty entries, such as in "1,,2"
+        ' or "1,2,", are skipped; a non-numeric entry makes Convert.ToInt32 throw and stops the form
+        ' from loading.
         Dim CateCliIdsParam = cfg_Configuracion.Param_CAT_CLIENTE_IDS_GENERACION_ARCHIVO_BANCO
         Dim CliCatIds As New List(Of Integer)
 
         If Not String.IsNullOrWhiteSpace(CateCliIdsParam) Then
-            CliCatIds = CateCliIdsParam.Split(","c).Select(Function(x) Convert.ToInt32(x)).ToList
+            CliCatIds = CateCliIdsParam.Split({","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(x) Convert.ToInt32(x)).ToList
         End If
 
 
@@ -121,6 +122,7 @@ Public Class FrmConvenio
 
         Else
             pnlCatCliente.Visible = False
+            cbxRadCategoriasCliente.Visible = False
         End If
 
 
@@ -641,7 +643,7 @@ Public Class FrmConvenio
 
             LblError2.Text = "Clientes sin Documento: " & filatotal
 
-        ElseIf (CType(cbxFormaPago.SelectedItem, forma_pago).nombre.ToUpper.Contains("CREDITO") Or
+        ElseIf cbxFormaPago.SelectedItem IsNot Nothing AndAlso (CType(cbxFormaPago.SelectedItem, forma_pago).nombre.ToUpper.Contains("CREDITO") Or
             CType(cbxFormaPago.SelectedItem, forma_pago).nombre.ToUpper.Contains("DEBITO")) Then
 
             colNroTarjeta.Visible = True
@@ -695,6 +697,7 @@ Public Class FrmConvenio
     End Sub
 
     Private Sub cbxProceso_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cbxFormaPago.SelectedIndexChanged
+        If cbxFormaPago.SelectedItem Is Nothing Then Exit Sub
 
 
         ' The direct-debit account is read from a parameter that defaults to "11410002". That
@@ -773,6 +776,7 @@ Public Class FrmConvenio
     End Sub
 
     Private Sub btnModificarCliente_Click(sender As Object, e As EventArgs) Handles btnModificarCliente.Click
+        If dgvProceso.CurrentRow Is Nothing Then Exit Sub
         Dim frmC As New FrmAsociado(DirectCast(dgvProceso.CurrentRow.DataBoundItem, libro_diario).Entidad.Cliente, ClsVariablesSesion.Instancia)
 
         frmC.ShowDialog()

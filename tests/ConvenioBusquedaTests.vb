@@ -85,6 +85,41 @@ Public Class ConvenioBusquedaTests
     End Sub
 
     <Fact>
+    Sub SinCategoriasConfiguradasBuscaEnTodasYUnaComaDeMasNoImpideAbrir()
+        Dim fac = Datos.NuevaFactura(Datos.NuevoCliente("SIN CATEGORIAS", 30800800), PEHUENCHE, 100, 1, New Date(2003, 12, 10))
+        Try
+            For Each valor In {"", "1,2,"}
+                ClsMain.Ejecutar(Nothing, "UPDATE cfg_configuracion SET valor = @p0 WHERE clave = 'CAT_CLIENTE_IDS_GENERACION_ARCHIVO_BANCO'", valor)
+                Using frm = Buscar(PEHUENCHE, New Date(2003, 12, 1))
+                    Assert.Single(Cuotas(Cls(frm).lstLibroDiario, fac))
+                End Using
+            Next
+        Finally
+            ClsMain.Ejecutar(Nothing, "UPDATE cfg_configuracion SET valor = '1,2' WHERE clave = 'CAT_CLIENTE_IDS_GENERACION_ARCHIVO_BANCO'")
+        End Try
+    End Sub
+
+    <Fact>
+    Sub UnPuntoDeVentaSinConveniosBuscaSinCerrarLaVentana()
+        ClsMain.Ejecutar(Nothing, "INSERT INTO pto_vta VALUES (2, 2, 'MOSTRADOR', 1, 1, 'forma_pago=99')")
+        ClsEnumerados.Instancia.lstPtoVtaSucursal = pto_vta.FillListBySucursal(1)
+        Try
+            Using frm As New FrmConvenio
+                Datos.SinDialogos(Sub()
+                                      frm.Show()
+                                      frm.cbxPtoVenta.SelectedItem = frm.cbxPtoVenta.Items.Cast(Of pto_vta).Single(Function(p) p.id = 2)
+                                      Datos.Invocar(frm, "btnBuscarProceso_Click", Nothing, Nothing)
+                                  End Sub)
+                Assert.Null(frm.cbxFormaPago.SelectedItem)
+                Assert.Empty(Cls(frm).lstLibroDiario)
+            End Using
+        Finally
+            ClsMain.Ejecutar(Nothing, "DELETE FROM pto_vta WHERE id = 2")
+            ClsEnumerados.Instancia.lstPtoVtaSucursal = pto_vta.FillListBySucursal(1)
+        End Try
+    End Sub
+
+    <Fact>
     Sub CuentaCorrienteFiltraPorCategoria()
         Dim fac = Datos.NuevaFactura(Datos.NuevoCliente("ADHERENTE", 30200200, "", 2), PEHUENCHE, 100, 1, New Date(2003, 5, 10))
         Dim c As New ClsConvenios
@@ -166,6 +201,10 @@ Public Class ConvenioBusquedaTests
                                       End Sub,
                                       Sub() Datos.Invocar(frm, "btnModificarCliente_Click", Nothing, Nothing))
             Assert.Equal(110599520000001234567D, Cuotas(Cls(frm).lstLibroDiario, fac).Single.vCbuEntidad)
+            ' Buscando un mes sin cuotas, el menu que quedo habilitado no hace nada.
+            frm.dtpGeneracion.Value = New Date(2001, 1, 1)
+            Datos.SinDialogos(Sub() Datos.Invocar(frm, "btnBuscarProceso_Click", Nothing, Nothing))
+            Datos.SinDialogos(Sub() Datos.Invocar(frm, "btnModificarCliente_Click", Nothing, Nothing))
         End Using
         Assert.Equal("0110599520000001234567", ClsMain.Consultar("SELECT cbu FROM entidad_cuenta WHERE entidad_id = @p0", ent).Rows(0)(0))
     End Sub

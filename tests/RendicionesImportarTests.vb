@@ -118,10 +118,13 @@ Public Class RendicionesImportarTests
     <Fact>
     Sub BancoEntreRiosPorClienteYFactura()
         Dim fac = Factura(18)
-        Dim linea = Function(cod As String) Fijo(94, 0, "6", 25, N(123456, 14), 39, N(fac.id, 14), 54, N(entidadId, 22), 76, cod, 86, "20250314")
-        Dim lst = Importar("entrerios.txt", "ImportarArchivoBancoEntreRios", {linea("000"), linea("R10")})
+        Dim linea = Function(id As Integer, cod As String) Fijo(94, 0, "6", 25, N(123456, 14), 39, N(id, 14), 54, N(entidadId, 22), 76, cod, 86, "20250314")
+        Dim lst = Importar("entrerios.txt", "ImportarArchivoBancoEntreRios", {linea(fac.id, "000"), linea(fac.id, "R10")})
         Esperar(lst, fac, Fecha, ClsMain.FechaHoy)
         Assert.Equal(cbu, lst(1).Cbu)
+        ' Una factura que no existe vuelve como R999 con la fecha de hoy.
+        Importar("entrerios2.txt", "ImportarArchivoBancoEntreRios", {linea(999999999, "000")})
+        Assert.Equal(("R999", ClsMain.FechaHoy), (lst(2).CodigoConfirmacion, lst(2).FechaRendicion))
     End Sub
 
     <Fact>
@@ -168,10 +171,13 @@ Public Class RendicionesImportarTests
     <Fact>
     Sub PatagoniaPorClienteYFactura()
         Dim fac = Factura(7)
-        Dim linea = Function(cod As String) Fijo(180, 0, "D", 34, N(entidadId, 22), 89, N(fac.id, 15), 104, N(123456, 10), 151, cod, 172, "14032025")
-        Dim lst = Importar("ORI0314.246", "ImportarArchivoPatagonia", {linea("R00"), linea("R10")})
+        Dim linea = Function(id As Integer, cod As String, fecha As String) Fijo(180, 0, "D", 34, N(entidadId, 22), 89, N(id, 15), 104, N(123456, 10), 151, cod, 172, fecha)
+        Dim lst = Importar("ORI0314.246", "ImportarArchivoPatagonia", {linea(fac.id, "R00", "14032025"), linea(fac.id, "R10", "14032025")})
         Esperar(lst, fac, Fecha)
-        Assert.Equal("Falta de Fondos", lst(1).DescripcionConfirmacion)
+        Assert.Equal(New String() {"Falta de Fondos", "11210020"}, {lst(1).DescripcionConfirmacion, lst(1).CuentaCredito})
+        ' Sin fecha, o con una factura que no existe, la linea toma la fecha de hoy.
+        Importar("ORI0315.246", "ImportarArchivoPatagonia", {linea(fac.id, "R00", "        "), linea(999999999, "R00", "14032025")})
+        Assert.Equal({ClsMain.FechaHoy, ClsMain.FechaHoy}, {lst(2).FechaRendicion, lst(3).FechaRendicion})
     End Sub
 
     <Fact>
@@ -186,10 +192,58 @@ Public Class RendicionesImportarTests
     <Fact>
     Sub SupervillePorClienteYComprobante()
         Dim fac = Factura(17)
-        Dim linea = Function(cod As String) Fijo(176, 0, "D", 58, N(entidadId, 22), 88, "0001-" & N(fac.id, 10), 103, N(123456, 10), 173, cod)
-        Dim lst = Importar("DCURU0314.rendi", "ImportarArchivoSuperville", {linea("ACE"), linea("R10")})
+        Dim linea = Function(id As Integer, cod As String) Fijo(176, 0, "D", 58, N(entidadId, 22), 88, "0001-" & N(id, 10), 103, N(123456, 10), 173, cod)
+        Dim lst = Importar("DCURU0314.rendi", "ImportarArchivoSuperville", {linea(fac.id, "ACE"), linea(fac.id, "R10")})
         Esperar(lst, fac, ClsMain.FechaHoy)
         Assert.Equal("Falta de Fondos", lst(1).DescripcionConfirmacion)
+        Importar("DCURU0315.rendi", "ImportarArchivoSuperville", {linea(999999999, "ACE")})
+        Assert.Equal(("R999", ClsMain.FechaHoy), (lst(2).CodigoConfirmacion, lst(2).FechaRendicion))
+    End Sub
+
+    ''' <summary>
+    ''' Rendiciones > Importar sobre la carpeta: la elige en el arbol del dialogo de carpetas de Mono
+    ''' y cierra los mensajes que se abran.
+    ''' </summary>
+    Private Sub ImportarCarpeta(carpeta As String)
+        Dim t As New Windows.Forms.Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal).ToList
+                                   Dim arbol = f.Controls.OfType(Of TreeView).FirstOrDefault
+                                   If arbol Is Nothing Then
+                                       f.Close()
+                                   Else
+                                       arbol.GetType.GetProperty("SelectedPath").SetValue(arbol, carpeta)
+                                       f.AcceptButton.PerformClick()
+                                   End If
+                               Next
+                           End Sub
+        t.Start()
+        Try
+            Cls.ImportarArchivo()
+        Finally
+            t.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Sub ImportarLeeCadaArchivoDeLaCarpetaYLosDejaLibres()
+        Dim ctes = Factura(1), pat = Factura(7), rio = Factura(8), sup = Factura(17)
+        Dim carpeta = Path.Combine(FileIO.SpecialDirectories.Desktop, "rendicion" & Azar.Next)
+        Directory.CreateDirectory(carpeta)
+        ' Una linea corta antes de la de Banco de Corrientes no corta la lectura.
+        File.WriteAllLines(Path.Combine(carpeta, "bcoctes.txt"), {"01", Fijo(176, 0, "D30712345679", 15, "VELNEVIK", 25, "14032025", 33, cbu.Substring(0, 8), 44, cbu.Substring(8), 58, N(ctes.id, 22), 103, N(123456, 10), 173, "ACE")})
+        File.WriteAllLines(Path.Combine(carpeta, "ORI0314.246"), {Fijo(180, 0, "D", 34, N(entidadId, 22), 89, N(pat.id, 15), 104, N(123456, 10), 151, "R00", 172, "14032025")})
+        File.WriteAllLines(Path.Combine(carpeta, "rio.deb"), {Fijo(98, 0, "21", 34, cbu, 56, "20250314", 64, N(123456, 16), 80, N(rio.id, 15), 95, "000")})
+        File.WriteAllLines(Path.Combine(carpeta, "DCURU0314.rendi"), {Fijo(176, 0, "D", 58, N(entidadId, 22), 88, "0001-" & N(sup.id, 10), 103, N(123456, 10), 173, "ACE")})
+
+        ImportarCarpeta(carpeta)
+
+        Assert.Equal({ctes.id, pat.id, rio.id, sup.id}.Select(Function(i) CStr(i)).OrderBy(Function(i) i), Cls.lstArchivoRespBco.Select(Function(r) r.FacturaId).OrderBy(Function(i) i))
+        For Each archivo In Directory.GetFiles(carpeta)
+            Using New FileStream(archivo, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            End Using
+        Next
+        Directory.Delete(carpeta, True)
     End Sub
 
     ''' <summary>
