@@ -34,18 +34,7 @@ Public Class ConvenioBusquedaTests
     ''' Como SinDialogos, pero al dialogo de tipo T le aplica responder (en vez de cerrarlo).
     ''' </summary>
     Private Sub Responder(Of T As Form)(responder As Action(Of T), accion As Action)
-        Dim tmr As New Timer With {.Interval = 100}
-        AddHandler tmr.Tick, Sub()
-                                 For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal).ToList
-                                     If TypeOf f Is T Then responder(f) Else f.Close()
-                                 Next
-                             End Sub
-        tmr.Start()
-        Try
-            accion()
-        Finally
-            tmr.Stop()
-        End Try
+        Datos.SinDialogos(accion, Sub(f) If TypeOf f Is T Then responder(f) Else f.Close())
     End Sub
 
     Private Sub ElegirFila(frm As FrmConvenio, fac As factura)

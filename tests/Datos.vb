@@ -43,13 +43,13 @@ Friend Module Datos
 
     ''' <summary>
     ''' Ejecuta la accion cerrando los dialogos modales (MessageBox) que abra, para que la prueba no
-    ''' quede esperando una respuesta.
+    ''' quede esperando una respuesta. Con responder, es este el que atiende cada dialogo.
     ''' </summary>
-    Sub SinDialogos(accion As Action)
+    Sub SinDialogos(accion As Action, Optional responder As Action(Of Form) = Nothing)
         Dim t As New Windows.Forms.Timer With {.Interval = 100}
         AddHandler t.Tick, Sub()
                                For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal).ToList
-                                   f.Close()
+                                   If responder Is Nothing Then f.Close() Else responder(f)
                                Next
                            End Sub
         t.Start()

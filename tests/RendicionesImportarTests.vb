@@ -205,24 +205,16 @@ Public Class RendicionesImportarTests
     ''' y cierra los mensajes que se abran.
     ''' </summary>
     Private Sub ImportarCarpeta(carpeta As String)
-        Dim t As New Windows.Forms.Timer With {.Interval = 100}
-        AddHandler t.Tick, Sub()
-                               For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal).ToList
-                                   Dim arbol = f.Controls.OfType(Of TreeView).FirstOrDefault
-                                   If arbol Is Nothing Then
-                                       f.Close()
-                                   Else
-                                       arbol.GetType.GetProperty("SelectedPath").SetValue(arbol, carpeta)
-                                       f.AcceptButton.PerformClick()
-                                   End If
-                               Next
-                           End Sub
-        t.Start()
-        Try
-            Cls.ImportarArchivo()
-        Finally
-            t.Stop()
-        End Try
+        SinDialogos(Sub() Cls.ImportarArchivo(),
+                    Sub(f)
+                        Dim arbol = f.Controls.OfType(Of TreeView).FirstOrDefault
+                        If arbol Is Nothing Then
+                            f.Close()
+                        Else
+                            arbol.GetType.GetProperty("SelectedPath").SetValue(arbol, carpeta)
+                            f.AcceptButton.PerformClick()
+                        End If
+                    End Sub)
     End Sub
 
     <Fact>
