@@ -203,7 +203,7 @@ Public Class FrmConvenio
 
         Dim fechavencimientoBanco As Date
         Dim ConBien As Boolean = False
-        Dim filasinCBU As Integer
+        Dim cantidadLineas As Integer
 
         Dim Corriente As Boolean
         Dim Errores As Integer
@@ -223,9 +223,9 @@ Public Class FrmConvenio
 
             fechavencimientoBanco = dtpVencBanco.Value.Date
 
-            ' DayOfWeek 0 is Sunday. The check only applies while the bank date picker is visible;
-            ' agreements that hide it use the client's own due date.
-            If dtpVencBanco.Visible AndAlso (fechavencimientoBanco.DayOfWeek = 0 OrElse fechavencimientoBanco.DayOfWeek = DayOfWeek.Saturday) Then
+            ' The check only applies while the bank date picker is visible; agreements that hide it
+            ' use the client's own due date.
+            If dtpVencBanco.Visible AndAlso (fechavencimientoBanco.DayOfWeek = DayOfWeek.Sunday OrElse fechavencimientoBanco.DayOfWeek = DayOfWeek.Saturday) Then
                 MessageBox.Show("Seleccione un dia distinto a Sabado y Domingo", "Atencion", MessageBoxButtons.OK)
             Else
                 Corriente = False
@@ -236,12 +236,12 @@ Public Class FrmConvenio
                         Errores = 0
                         mjErr = ""
 
-                        Dim cuentaArchivo = (cbxFormaPago.Text)
+                        Dim cuentaArchivo = cbxFormaPago.Text
                         Dim cuentaSI = CType(cbxFormaPago.SelectedItem, forma_pago).cuenta_id
                         ' Comma-separated agreement names that use the old card-file layout.
                         Dim cuentasParam = parametro.GetValor("FORMAS PAGO ARCHIVO TRAJETA CREDITO", "", "").Split(","c)
 
-                        Dim LstExcelTarjeta As New List(Of cliente)
+                        Dim LstClientesSinCbu As New List(Of cliente)
 
                         Try
 
@@ -251,14 +251,14 @@ Public Class FrmConvenio
                             ' reordering them changes which generator runs.
                             If (cuentaArchivo = "BCO CTES DA" Or cuentaArchivo = "BCO CTES DA SRL") Then
 
-                                filasinCBU = filasinCBU + Cls.ArchBancoCtesDA(dtpVencBanco.Value, Errores, mjErr)
+                                cantidadLineas = cantidadLineas + Cls.ArchBancoCtesDA(dtpVencBanco.Value, Errores, mjErr)
 
                                 ConBien = True
                                 cbxFormaPago.Focus()
 
                             ElseIf cuentaArchivo = "DEBITO DIRECTO BCO CTES" Then
                                 ' Direct debit uses the generation date, not the bank due date.
-                                filasinCBU = filasinCBU + Cls.ArchBancoCtesDD(dtpGeneracion.Value, Errores, mjErr)
+                                cantidadLineas = cantidadLineas + Cls.ArchBancoCtesDD(dtpGeneracion.Value, Errores, mjErr)
                                 ConBien = True
                                 cbxFormaPago.Focus()
 
@@ -266,14 +266,14 @@ Public Class FrmConvenio
                                 Call Cls.ArchBcoNacionDirecto(dtpVencBanco.Value, Errores, nudLoteSec.Value)
                                 ' These generators fill lstLibroDiarioErrores. The rows count
                                 ' minus that errors count is the line count passed to the report.
-                                filasinCBU = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
+                                cantidadLineas = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
 
                                 ConBien = True
                                 cbxFormaPago.Focus()
 
                             ElseIf cuentaArchivo = "BCO. NACION INTELIGENTE" Then
                                 Call Cls.ArchBcoNacionInteligente(dtpVencBanco.Value, Errores, nudLoteSec.Value)
-                                filasinCBU = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
+                                cantidadLineas = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
                                 ConBien = True
                                 cbxFormaPago.Focus()
                             ElseIf cuentaArchivo = "N.B.CH." Or cuentaArchivo = "SRL CHACO" Then
@@ -293,14 +293,14 @@ Public Class FrmConvenio
                                     Dim fechaVtoBanco2 As Date = dtpSegundoVto.Value
 
                                     ' Clients without a valid bank CBU are collected into
-                                    ' LstExcelTarjeta and offered as an Excel export after the
+                                    ' LstClientesSinCbu and offered as an Excel export after the
                                     ' report.
-                                    filasinCBU = filasinCBU + Cls.ArchNBCHDD(dtpVencBanco.Value, LstExcelTarjeta, fechaVtoBanco2)
+                                    cantidadLineas = cantidadLineas + Cls.ArchNBCHDD(dtpVencBanco.Value, LstClientesSinCbu, fechaVtoBanco2)
 
                                 Else
 
-                                    filasinCBU = filasinCBU + Cls.ArchNBCHDA_NuevoFormato(dtpVencBanco.Value, _
-                                        ClsConvenios.CategoriaNBCH.SC, codigoC, LstExcelTarjeta)
+                                    cantidadLineas = cantidadLineas + Cls.ArchNBCHDA_NuevoFormato(dtpVencBanco.Value, _
+                                        ClsConvenios.CategoriaNBCH.SC, codigoC, LstClientesSinCbu)
 
                                 End If
 
@@ -309,7 +309,7 @@ Public Class FrmConvenio
 
                             ElseIf cuentaArchivo = "BCO RIO DEBITO DIRECTO" Then
                                 Call Cls.ArchivoBcoRioDebitoDirecto(dtpVencBanco.Value, Errores, nudLoteSec.Value)
-                                filasinCBU = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
+                                cantidadLineas = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
 
                                 ConBien = True
                                 cbxFormaPago.Focus()
@@ -317,7 +317,7 @@ Public Class FrmConvenio
                                 OrElse cuentaSI = "11210037" Then
 
                                 Call Cls.ArchivoBcoEntreRios(dtpVencBanco.Value, Errores, nudLoteSec.Value)
-                                filasinCBU = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
+                                cantidadLineas = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
 
                                 ConBien = True
                                 cbxFormaPago.Focus()
@@ -325,14 +325,14 @@ Public Class FrmConvenio
                             ElseIf cuentaSI = "11410028" Then
                                 'MACRO
                                 Call Cls.GenerarArchivoMacro(dtpVencBanco.Value, Errores, nudLoteSec.Value)
-                                filasinCBU = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
+                                cantidadLineas = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
 
                                 ConBien = True
                                 cbxFormaPago.Focus()
                             ElseIf cuentaSI = "11410029" Then
                                 'ARCHIVO NARANJA (en realidad lo genera REDELCO)
                                 Call Cls.ArchivoNaranja(dtpVencBanco.Value, Errores, nudLoteSec.Value)
-                                filasinCBU = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
+                                cantidadLineas = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
 
                                 ConBien = True
                                 cbxFormaPago.Focus()
@@ -366,7 +366,7 @@ Public Class FrmConvenio
                             ElseIf cuentaArchivo = "BCO PATAGONIA" Or
                                 cuentaSI = "11410026" Then
 
-                                ' This branch does not set filasinCBU, so the report receives 0
+                                ' This branch does not set cantidadLineas, so the report receives 0
                                 ' lines.
                                 Call Cls.ArchivoBcoPatagonia(dtpVencBanco.Value, Errores, nudLoteSec.Value)
                                 ConBien = True
@@ -383,7 +383,7 @@ Public Class FrmConvenio
                                 'GALICIA
                                 Call Cls.GenerarArchivoGalicia(dtpVencBanco.Value, Errores, nudLoteSec.Value)
 
-                                filasinCBU = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
+                                cantidadLineas = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
 
                                 ConBien = True
                                 cbxFormaPago.Focus()
@@ -392,21 +392,21 @@ Public Class FrmConvenio
                                 cuentaSI = "11410035" Then
 
                                 Call Cls.GenerarArchivoComafi(dtpVencBanco.Value, Errores, nudLoteSec.Value)
-                                filasinCBU = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
+                                cantidadLineas = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
 
                                 ConBien = True
                                 cbxFormaPago.Focus()
 
                             ElseIf cuentaArchivo = "TUYA CREDITO DEBITO" Then
                                 'TUYA
-                                filasinCBU = filasinCBU + Cls.ArchTarjetaCreditoNBCH(dtpVencBanco.Value)
+                                cantidadLineas = cantidadLineas + Cls.ArchTarjetaCreditoNBCH(dtpVencBanco.Value)
 
                                 ConBien = True
                                 cbxFormaPago.Focus()
 
                             ElseIf cuentaSI = "11410036" Then
                                 'PEHUENCHE
-                                filasinCBU = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
+                                cantidadLineas = Cls.lstLibroDiario.Count - Cls.lstLibroDiarioErrores.Count
                                 ConBien = True
                                 cbxFormaPago.Focus()
                             End If
@@ -436,19 +436,19 @@ Public Class FrmConvenio
 
                         If Corriente = True Then
                             If cuentaSI = "11410028" Then
-                                MostrarReporteLibroDiario(CStr(cuentaSI), filasinCBU)
+                                MostrarReporteLibroDiario(CStr(cuentaSI), cantidadLineas)
                             Else
-                                MostrarReporteLibroDiario(cbxFormaPago.Text, filasinCBU)
+                                MostrarReporteLibroDiario(cbxFormaPago.Text, cantidadLineas)
                             End If
 
-                            If LstExcelTarjeta.Any Then
-                                If MessageBox.Show(String.Format("Se encontraron {0} clientes sin CBU del banco registrado (o el cbu registrado no es valido). ¿Desea exportar un excel con el listado de clientes? ", LstExcelTarjeta.Count), "Atencion", MessageBoxButtons.YesNo, MessageBoxIcon.Information, MessageBoxDefaultButton.Button2) = DialogResult.Yes Then
+                            If LstClientesSinCbu.Any Then
+                                If MessageBox.Show(String.Format("Se encontraron {0} clientes sin CBU del banco registrado (o el cbu registrado no es valido). ¿Desea exportar un excel con el listado de clientes? ", LstClientesSinCbu.Count), "Atencion", MessageBoxButtons.YesNo, MessageBoxIcon.Information, MessageBoxDefaultButton.Button2) = DialogResult.Yes Then
                                     dgvClienteNBCHSinCBU.AutoGenerateColumns = True
 
                                     ' One client can have several installments, so rows are
                                     ' grouped by client id to list each client once.
                                     dgvClienteNBCHSinCBU.DataSource =
-                                        (From c In LstExcelTarjeta
+                                        (From c In LstClientesSinCbu
                                          Group By c.id Into Group
                                          Select DNI = Group.First.nro_documento, Cliente = Group.First.ApeyNom).ToList
 
@@ -670,7 +670,7 @@ Public Class FrmConvenio
         End If
     End Sub
 
-    Private Sub cbxProceso_KeyPress(sender As Object, e As KeyPressEventArgs) Handles cbxFormaPago.KeyPress
+    Private Sub cbxFormaPago_KeyPress(sender As Object, e As KeyPressEventArgs) Handles cbxFormaPago.KeyPress
         Call NavegarConEnter(sender, e)
     End Sub
 
@@ -683,7 +683,7 @@ Public Class FrmConvenio
         fechavencimientoBanco = dtpVencBanco.Value.Date
         ' This only warns and leaves the date as chosen. Generation is blocked in
         ' btnConfirmar_Click.
-        If fechavencimientoBanco.DayOfWeek = 0 OrElse fechavencimientoBanco.DayOfWeek = DayOfWeek.Saturday Then
+        If fechavencimientoBanco.DayOfWeek = DayOfWeek.Sunday OrElse fechavencimientoBanco.DayOfWeek = DayOfWeek.Saturday Then
             MessageBox.Show("Seleccione un dia distinto a Sabado y Domingo", "Atencion", MessageBoxButtons.OK)
         End If
     End Sub
@@ -696,7 +696,7 @@ Public Class FrmConvenio
         Call NavegarConEnter(sender, e)
     End Sub
 
-    Private Sub cbxProceso_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cbxFormaPago.SelectedIndexChanged
+    Private Sub cbxFormaPago_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cbxFormaPago.SelectedIndexChanged
         If cbxFormaPago.SelectedItem Is Nothing Then Exit Sub
 
 
@@ -807,7 +807,7 @@ Public Class FrmConvenio
                 .DisplayMember = "nombre"
                 .ValueMember = "id"
                 ' Offers only CTA CTE payment forms linked to the selected sales point. Replacing
-                ' the data source fires cbxProceso_SelectedIndexChanged, which resets the date and
+                ' the data source fires cbxFormaPago_SelectedIndexChanged, which resets the date and
                 ' lot controls.
                 .DataSource = modEntities.ClsEnumerados.Instancia.Formas_Pago.FindAll(Function(x) CType(cbxPtoVenta.SelectedItem, pto_vta).hasAdicional("forma_pago", x.id) And x.tipo = "CTA CTE")
             End With
