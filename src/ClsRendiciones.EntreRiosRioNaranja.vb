@@ -82,14 +82,14 @@ Partial Class ClsRendiciones
                     ' Slashes and colons are removed because they are not allowed in file names.
                     ' The True argument appends, so every error sharing the same FechaHoy text
                     ' lands in one file.
-                    Dim archivoError = "Errores_" & FechaHoy.ToString.Replace("/", "-").ToString.Replace(":", "") & ".txt"
+                    Dim archivoError = "Errores_" & FechaHoy.ToString.Replace("/", "-").Replace(":", "") & ".txt"
                     My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop & "/" & archivoError, mensaje & vbNewLine & linea & vbNewLine & vbNewLine, True)
 
                 End If
             Else
                 Dim mensaje As String = "Falta dar de alta el cliente CBU Nº: " & entidadId
                 .ErrorEntidad = "SI"
-                Dim archivoError = "Errores_" & FechaHoy.ToString.Replace("/", "-").ToString.Replace(":", "") & ".txt"
+                Dim archivoError = "Errores_" & FechaHoy.ToString.Replace("/", "-").Replace(":", "") & ".txt"
                 My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop & "/" & archivoError, mensaje & vbNewLine & linea & vbNewLine & vbNewLine, True)
             End If
         End With
@@ -108,9 +108,9 @@ Partial Class ClsRendiciones
         With ArchivoRespBcoClass
             .NombreArchivo = archivoNombre
             Dim facturaCLass As New factura
-            Dim nroFactica = linea.Substring(80, 15)
-            nroFactica = nroFactica.Trim
-            facturaCLass.FillByfactura(nroFactica, getConn)
+            Dim nroFactura = linea.Substring(80, 15)
+            nroFactura = nroFactura.Trim
+            facturaCLass.FillByfactura(nroFactura, getConn)
             Dim CBU As String = linea.Substring(34, 22)
             Dim cliente_cuenta_cbu As New entidad_cuenta
             cliente_cuenta_cbu = entidad_cuenta.FillByCBU(CBU)
@@ -155,7 +155,7 @@ Partial Class ClsRendiciones
                 If facturaCLass Is Nothing Or facturaCLass.id = 0 Then
                     .CodigoConfirmacion = "R999"
                     .Confirmado = "NO"
-                    .DescripcionConfirmacion = SeleccionarErrorBcos(.CodigoConfirmacion) & " (" & nroFactica & ")"
+                    .DescripcionConfirmacion = SeleccionarErrorBcos(.CodigoConfirmacion) & " (" & nroFactura & ")"
                 ElseIf cliente_cuenta_cbu Is Nothing OrElse cliente_cuenta_cbu.id = 0 Then
                     .CodigoConfirmacion = "R998"
                     .Confirmado = "NO"
@@ -163,7 +163,7 @@ Partial Class ClsRendiciones
                 ElseIf cliente_cuenta_cbu.entidad_id <> facturaCLass.entidad_id Then
                     .CodigoConfirmacion = "R997"
                     .Confirmado = "NO"
-                    .DescripcionConfirmacion = SeleccionarErrorBcos(.CodigoConfirmacion) & " (" & nroFactica & "/ " & CBU & ")"
+                    .DescripcionConfirmacion = SeleccionarErrorBcos(.CodigoConfirmacion) & " (" & nroFactura & "/ " & CBU & ")"
                 End If
             End If
 
@@ -181,9 +181,9 @@ Partial Class ClsRendiciones
         With ArchivoRespBcoClass
             .NombreArchivo = archivoNombre
             Dim facturaCLass As New factura
-            Dim nroFactica = linea.Substring(37, 30)
-            nroFactica = nroFactica.Trim
-            facturaCLass.FillByfactura(nroFactica, getConn)
+            Dim nroFactura = linea.Substring(37, 30)
+            nroFactura = nroFactura.Trim
+            facturaCLass.FillByfactura(nroFactura, getConn)
             Dim NroTarjeta As String = linea.Substring(1, 16)
 
             If Not facturaCLass Is Nothing AndAlso facturaCLass.id > 0 Then
@@ -213,7 +213,7 @@ Partial Class ClsRendiciones
                 If facturaCLass Is Nothing Or facturaCLass.id = 0 Then
                     .CodigoConfirmacion = "R999"
                     .Confirmado = "NO"
-                    .DescripcionConfirmacion = SeleccionarErrorBcos(.CodigoConfirmacion) & " (" & nroFactica & ")"
+                    .DescripcionConfirmacion = SeleccionarErrorBcos(.CodigoConfirmacion) & " (" & nroFactura & ")"
                 End If
             End If
             ' Added on every path, matching the Banco Rio reader.

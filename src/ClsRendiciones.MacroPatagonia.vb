@@ -404,13 +404,13 @@ Partial Friend Class ClsRendiciones
                     .Factura = f
                     .CodigoConfirmacion = linea.Substring(151, 3)
                     'FECHA ARCHIVO (172, 8) DDMMAAAA
-                    Dim p1 As String = linea.Substring(172, 2).Trim
-                    Dim p2 As String = linea.Substring(174, 2).Trim
-                    Dim p3 As String = linea.Substring(176, 4).Trim
-                    If p1.Length > 0 And p2.Length > 0 And p3.Length > 0 Then
+                    Dim dia As String = linea.Substring(172, 2).Trim
+                    Dim mes As String = linea.Substring(174, 2).Trim
+                    Dim anio As String = linea.Substring(176, 4).Trim
+                    If dia.Length > 0 And mes.Length > 0 And anio.Length > 0 Then
                         ' DateSerial rolls out-of-range parts forward instead of throwing, so day
                         ' 32 of month 01 becomes day 1 of month 02.
-                        .FechaRendicion = DateSerial(p3, p2, p1)
+                        .FechaRendicion = DateSerial(anio, mes, dia)
                     Else
                         .FechaRendicion = ClsMain.FechaHoy
                     End If
@@ -439,17 +439,17 @@ Partial Friend Class ClsRendiciones
 
             Else
 
-                Dim msg2 = "Falta dar de alta el cliente CBU Nº: " & CuentaCliente
+                Dim mensaje = "Falta dar de alta el cliente CBU Nº: " & CuentaCliente
 
                 .ErrorEntidad = "SI"
 
                 ' Slashes and colons are removed because they are not allowed in Windows file
                 ' names.
-                Dim nomfil = "Errores_" & ClsMain.FechaHoy.ToString.Replace("/", "-").ToString.Replace(":", "") & ".txt"
+                Dim archivoError = "Errores_" & ClsMain.FechaHoy.ToString.Replace("/", "-").Replace(":", "") & ".txt"
 
                 ' Appends, so every failure with the same FechaHoy shares one file; each entry is
                 ' the message, the raw line and a blank line.
-                My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop & "/" & nomfil, msg2 & vbCrLf & linea & vbCrLf & vbCrLf, True)
+                My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop & "/" & archivoError, mensaje & vbCrLf & linea & vbCrLf & vbCrLf, True)
 
             End If
 

@@ -69,7 +69,7 @@ Partial Class ClsRendiciones
                     .ErrorEntidad = "SI"
                     ' Appends to one file per day on the desktop. "/" and ":" are removed from the
                     ' date because file names cannot hold them.
-                    My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop & "/" & "ErrorImportacion_NBCH_" & Me.FechaHoy.Date.ToString.Replace("/", "-").ToString.Replace(":", "") & ".txt", texto & vbNewLine & linea & vbNewLine & vbNewLine, True)
+                    My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop & "/" & "ErrorImportacion_NBCH_" & FechaHoy.Date.ToString.Replace("/", "-").Replace(":", "") & ".txt", texto & vbNewLine & linea & vbNewLine & vbNewLine, True)
                     Return False
                 End If
             End With
@@ -152,7 +152,7 @@ Partial Class ClsRendiciones
             Else
                 Dim texto As String = "Falta dar de alta el cliente CBU Nº: " & archivoResp.Cbu
                 .ErrorEntidad = "SI"
-                My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop & "/" & "Errores_" & Me.FechaHoy.ToString.Replace("/", "-").ToString.Replace(":", "") & ".txt", texto & vbNewLine & linea & vbNewLine & vbNewLine, True)
+                My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop & "/" & "Errores_" & FechaHoy.ToString.Replace("/", "-").Replace(":", "") & ".txt", texto & vbNewLine & linea & vbNewLine & vbNewLine, True)
             End If
         End With
     End Sub
@@ -205,17 +205,17 @@ Partial Class ClsRendiciones
             Else
                 Dim texto As String = "Falta dar de alta el cliente CBU Nº: " & linea.Substring(4, 3) & linea.Substring(7, 4) & linea.Substring(16, 13)
                 .ErrorEntidad = "SI"
-                My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop & "/" & "Errores_" & Me.FechaHoy.ToString.Replace("/", "-").ToString.Replace(":", "") & ".txt", texto & vbNewLine & linea & vbNewLine & vbNewLine, True)
+                My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop & "/" & "Errores_" & FechaHoy.ToString.Replace("/", "-").Replace(":", "") & ".txt", texto & vbNewLine & linea & vbNewLine & vbNewLine, True)
             End If
         End With
     End Sub
 
     Private Sub ImportarArchivoBcoNacionInteligente(linea As String, archivoNombre As String)
-        Dim filtro As New fh
+        Dim filtro As New FiltroFactura
         Dim archivoResp As New ArchivoRespBco
-        ' The convenio account is kept in filtro.aze before filtering and reused below as
+        ' The convenio account is kept in filtro.cuenta_id before filtering and reused below as
         ' CuentaConvenio.
-        filtro.aze = parametro.GetValor("CTA_CONVENIO_BCONACION_INTELIGENTE", "11410016", "CUENTA CONVENIO BCO NACION DEBITO INTELIGENTE PARA CTA CTE")
+        filtro.cuenta_id = parametro.GetValor("CTA_CONVENIO_BCONACION_INTELIGENTE", "11410016", "CUENTA CONVENIO BCO NACION DEBITO INTELIGENTE PARA CTA CTE")
         Dim cuentaCreditoId As Int32 = parametro.GetValor("CTA_CREDITO_BCONACION", "11210003", "CUENTA CREDITO BANCO NACION PARA LA RENDICION")
         With archivoResp
             .NombreArchivo = archivoNombre
@@ -234,7 +234,7 @@ Partial Class ClsRendiciones
                 .Entidad = facturaObj.Entidad
                 ' The entity must have at least one account, or First throws.
                 .Cbu = .Entidad.lstEntidadCuenta.First.cbu
-                .CuentaConvenio = filtro.aze
+                .CuentaConvenio = filtro.cuenta_id
                 .CuentaCredito = cuentaCreditoId
                 .DescripcionConvenio = "NACION INTELIGENTE"
                 .Importe = linea.Substring(18, 15)
@@ -254,7 +254,7 @@ Partial Class ClsRendiciones
                 ' "0005-12345678".
                 Dim texto As String = "No se encontro la factura Nº: 00" & linea.Substring(72, 2) & "-" & linea.Substring(74, 8)
                 .ErrorEntidad = "SI"
-                My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop & "/" & "Errores_" & Me.FechaHoy.ToString.Replace("/", "-").ToString.Replace(":", "") & ".txt", texto & vbNewLine & linea & vbNewLine & vbNewLine, True)
+                My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop & "/" & "Errores_" & FechaHoy.ToString.Replace("/", "-").Replace(":", "") & ".txt", texto & vbNewLine & linea & vbNewLine & vbNewLine, True)
             End If
         End With
     End Sub
@@ -323,7 +323,7 @@ Partial Class ClsRendiciones
                 anio = 2000 + CInt(fechaPresentacionTexto.Substring(4, 2))
                 .FechaPresentacion = DateSerial(anio, mes, dia)
             Else
-                .FechaPresentacion = Me.FechaHoy
+                .FechaPresentacion = FechaHoy
             End If
 
 
@@ -457,7 +457,7 @@ Partial Class ClsRendiciones
                 .Confirmado = "NO"
                 ' This file name uses an explicit dd-MM-yyyy format, so unlike the other error
                 ' files it does not depend on the culture.
-                Dim archivoError = $"Errores_Cabal_{Me.FechaHoy:dd-MM-yyyy}.txt"
+                Dim archivoError = $"Errores_Cabal_{FechaHoy:dd-MM-yyyy}.txt"
                 Dim texto = $"No se encontró la factura con ID  Nº: {archivoResp.IdentificacionSocio} | Tarjeta: {archivoResp.NroTarjeta} | Titular: {archivoResp.NombreTitular}"
                 My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop & "/" & archivoError, texto & vbNewLine & linea & vbNewLine & vbNewLine, True)
             Else

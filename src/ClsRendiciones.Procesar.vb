@@ -1,10 +1,7 @@
 Imports System.Runtime.InteropServices
 Imports MySql.Data.MySqlClient
-Imports modCompras
-Imports modEntidad
 Imports modEntities
 Imports modFunciones
-Imports modTesoreria
 
 Partial Friend Class ClsRendiciones
     Inherits ClsMain
@@ -352,7 +349,7 @@ Partial Friend Class ClsRendiciones
                 .ErrorEntidad = "SI"
                 ' Slashes and colons are removed so the date forms a valid file name. Errors are
                 ' appended to the file.
-                Dim nomArchivo As String = ("Errores_" & FechaHoy.ToString.Replace("/", "-").ToString.Replace(":", "") & ".txt")
+                Dim nomArchivo As String = ("Errores_" & FechaHoy.ToString.Replace("/", "-").Replace(":", "") & ".txt")
                 My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop + "/" + nomArchivo, strError + vbNewLine + linea + vbNewLine + vbNewLine, True)
             End If
         End With

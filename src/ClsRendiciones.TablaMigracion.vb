@@ -1,7 +1,6 @@
 Imports MySql.Data.MySqlClient
 Imports modEntities
 Imports modEntities.ClsMain
-Imports modEntities.ClsEnumeradores
 Partial Friend Class ClsRendiciones
     Inherits modEntities.ClsMain
 
@@ -38,14 +37,14 @@ Partial Friend Class ClsRendiciones
                             Else
                                 ' Missing optional data is stored as "0", while card number and
                                 ' description fall back to "".
-                                .Opcional1 = CStr(0)
+                                .Opcional1 = "0"
                             End If
 
 
                             If MiRow("Dato Opcional 2") IsNot DBNull.Value Then
                                 .Opcional2 = CStr(MiRow("Dato Opcional 2"))
                             Else
-                                .Opcional2 = CStr(0)
+                                .Opcional2 = "0"
                             End If
 
                             ' The "ID User" column is f.id, so this holds the invoice id.

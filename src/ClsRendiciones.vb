@@ -104,7 +104,7 @@ Partial Friend Class ClsRendiciones
                     ' Needs a commerce number of at least seven characters; a shorter one throws
                     ' before any file is read. For example, "12345678901" gives "D5678901", the
                     ' prefix a Tuya NBCH file name must start with.
-                    Dim lngNroComercioConvenio As String = "D" & NumeroComercioNBCH.Substring(NumeroComercioNBCH.Length - 7)
+                    Dim PrefijoArchivoTuyaNBCH As String = "D" & NumeroComercioNBCH.Substring(NumeroComercioNBCH.Length - 7)
                     Dim lngCtaCreditoTarjetaTuyaNBCH As Integer = cfg_Configuracion.Param_CTA_CREDITO_TARJETA_TUYA_NBCH
 
                     For Each Archivos As String In Me.ArchivosAProcesar
@@ -148,13 +148,13 @@ Partial Friend Class ClsRendiciones
                                 pgbBarraProgreso.Maximum = cadenaLeida.Length
 
                                 Formulario.Show()
-                                Dim esInicio As Boolean = False
-                                Dim esDetalle As Boolean = False
-                                Dim esControl As Boolean = False
-                                Dim esFin As Boolean = False
+                                Dim esBcoNacionDirecto As Boolean = False
+                                Dim esBcoNacionInteligente As Boolean = False
+                                Dim esNaranja As Boolean = False
+                                Dim esBancoEntreRios As Boolean = False
 
-                                Dim ValorTres As String
-                                Dim ValorCinco As String
+                                Dim PrefijoBcoCtes As String
+                                Dim ConvenioNbch As String
                                 ' sCadena starts as "", so the first pass only reads the first
                                 ' line. The loop ends when ReadLine returns Nothing at end of
                                 ' file.
@@ -168,29 +168,28 @@ Partial Friend Class ClsRendiciones
                                         ' the flag stays set for the rest of this file. NBCH and
                                         ' Banco de Corrientes lines set no flag: each line is
                                         ' tested and imported on its own.
-                                        If (Not esInicio And Not esDetalle And Not esControl And Not esFin) Then
+                                        If (Not esBcoNacionDirecto And Not esBcoNacionInteligente And Not esNaranja And Not esBancoEntreRios) Then
                                             ' Mid reads lines shorter than the tested fields
                                             ' without throwing.
-                                            ValorTres = Mid(sCadena, 1, 12) & ""
-                                            ValorTres = ValorTres.Trim
-                                            ValorCinco = Mid(sCadena, 1, 6).TrimStart("0").Trim
+                                            PrefijoBcoCtes = Mid(sCadena, 1, 12).Trim
+                                            ConvenioNbch = Mid(sCadena, 1, 6).TrimStart("0").Trim
                                             ' The first match wins, so the NBCH convenio codes are
                                             ' checked before the Banco de Corrientes IDs and the
                                             ' fixed header patterns.
-                                            If ValorCinco = NbchConvenioID Then
+                                            If ConvenioNbch = NbchConvenioID Then
                                                 ImportarArchivoNbch(sCadena, True, Archivos)
-                                            ElseIf ValorCinco = NbchConvenioSRL Then
+                                            ElseIf ConvenioNbch = NbchConvenioSRL Then
                                                 ImportarArchivoNbch(sCadena, False, Archivos)
-                                            ElseIf ValorTres = BcoCtesConvenioID Or ValorTres = BcoCtesConvenioIDRechazo Then
+                                            ElseIf PrefijoBcoCtes = BcoCtesConvenioID Or PrefijoBcoCtes = BcoCtesConvenioIDRechazo Then
                                                 ImportarArchivoBcoCtes(sCadena, Archivos)
                                             ElseIf sCadena.Substring(0, 1) = "1" AndAlso Mid(sCadena, 3, 11) = "00000000011" Then
-                                                esInicio = True
+                                                esBcoNacionDirecto = True
                                             ElseIf sCadena.Substring(0, 1) = "1" AndAlso (Mid(sCadena, 2, 4) = "1630" And Mid(sCadena, 19, 1) = "D") Then
-                                                esDetalle = True
+                                                esBcoNacionInteligente = True
                                             ElseIf sCadena.Substring(0, 1) = "C" AndAlso Mid(sCadena, 2, 9) = "114018199" Then
-                                                esControl = True
+                                                esNaranja = True
                                             ElseIf Mid(sCadena, 1, 4) = "5200" Then
-                                                esFin = True
+                                                esBancoEntreRios = True
                                             ElseIf NombreArchivo.StartsWith(String.Format("COM_002_{0}", cfg_Configuracion.Param_NRO_COMERCIO_CONVENIO)) Then
                                                 If (lngCtaCreditoCabal > 0) Then
                                                     ImportarArchivoResTarjetaCabal(sCadena, Archivos, lngCtaCreditoCabal)
@@ -207,13 +206,13 @@ Partial Friend Class ClsRendiciones
 
                                             End If
                                         Else
-                                            If esInicio And sCadena.Substring(0, 1) = "6" Then
+                                            If esBcoNacionDirecto And sCadena.Substring(0, 1) = "6" Then
                                                 ImportarArchivoBcoNacionDirecto(sCadena, Archivos)
-                                            ElseIf esDetalle And sCadena.Substring(0, 1) = "2" Then
+                                            ElseIf esBcoNacionInteligente And sCadena.Substring(0, 1) = "2" Then
                                                 ImportarArchivoBcoNacionInteligente(sCadena, Archivos)
-                                            ElseIf esControl And sCadena.Substring(0, 1) = "D" Then
+                                            ElseIf esNaranja And sCadena.Substring(0, 1) = "D" Then
                                                 ImportarArchivoNaranja(sCadena, Archivos)
-                                            ElseIf esFin AndAlso sCadena.Substring(0, 1) = "6" Then
+                                            ElseIf esBancoEntreRios AndAlso sCadena.Substring(0, 1) = "6" Then
                                                 ImportarArchivoBancoEntreRios(sCadena, Archivos)
                                             End If
                                         End If
@@ -237,7 +236,7 @@ Partial Friend Class ClsRendiciones
                                 frm_explorer.Dispose()
                                 Formulario.Close()
                             End If
-                        ElseIf (NombreArchivo.StartsWith(lngNroComercioConvenio)) Then
+                        ElseIf (NombreArchivo.StartsWith(PrefijoArchivoTuyaNBCH)) Then
                             If (Not Procesado And Not Archivos.ToLower.Contains("procesado")) Or (Procesado And Archivos.ToLower.Contains("procesado")) Then
                                 If (lngCtaCreditoTarjetaTuyaNBCH > 0) Then
 
@@ -634,7 +633,7 @@ Partial Friend Class ClsRendiciones
                     .ErrorEntidad = "SI"
                     ' The name depends on the current culture's date format. "/" and ":" are
                     ' replaced or removed because they are not allowed in file names.
-                    Dim stArchivoErrores As String = "ErrorImportacion_NBCH_" & FechaHoy.Date.ToString.Replace("/", "-").ToString.Replace(":", "") & ".txt"
+                    Dim stArchivoErrores As String = "ErrorImportacion_NBCH_" & FechaHoy.Date.ToString.Replace("/", "-").Replace(":", "") & ".txt"
                     ' Appends (True), so every missing DNI of the same day goes into one desktop
                     ' file as the message, the raw line and a blank line.
                     My.Computer.FileSystem.WriteAllText(My.Computer.FileSystem.SpecialDirectories.Desktop & "/" & stArchivoErrores, strDNI & vbCrLf & linea & vbCrLf & vbCrLf, True)

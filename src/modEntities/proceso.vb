@@ -84,14 +84,14 @@ Namespace Global.modEntities
     ''' <summary>
     ''' Filtro de busqueda de facturas.
     ''' </summary>
-    Public Class fh
-        Public Property aze As String = ""
+    Public Class FiltroFactura
+        Public Property cuenta_id As String = ""
 
         ''' <summary>
-        ''' True cuando algun pago de la factura es de la forma de pago de la cuenta aze.
+        ''' True cuando algun pago de la factura es de la forma de pago de la cuenta convenio cuenta_id.
         ''' </summary>
         Public Function CompareSearchFactura(f As factura) As Boolean
-            Return f.lst_Pago.Any(Function(p) CStr(p.Forma_pago.cuenta_id) = aze)
+            Return f.lst_Pago.Any(Function(p) CStr(p.Forma_pago.cuenta_id) = cuenta_id)
         End Function
     End Class
 
